@@ -1,0 +1,242 @@
+Imports ObnorelPublic.Enums
+Imports ObnorelPublic.EnumsObnorelPublic
+Imports ObnorelPublic
+
+Namespace HelpersAutoprov
+Partial Public Class Queries
+
+    Partial Public Class CheckDB
+
+        Partial Private Class MySQL
+            Inherits HelpersObnorelPublic.SQL2.MySQL.CheckDB
+
+            ''' <summary>
+            ''' Builds the contacts column list and hands it to CheckDBTable. The third argument of
+            ''' each TableField after the first names the entry before it, so a new column in the
+            ''' middle also needs the following entry pointed at it.
+            ''' </summary>
+            Private Shared Sub contacts()
+                Dim res As New ArrayList
+                res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
+                res.Add(New TableField("ExternGUID", FieldType.text255, "GUID"))
+                res.Add(New TableField("SchemeGUID", FieldType.type_guid, "ExternGUID"))
+                res.Add(New TableField("GroupGUID", FieldType.type_guid, "SchemeGUID"))
+                res.Add(New TableField("Persistent", FieldType.type_bool, "GroupGUID"))
+                res.Add(New TableField("ReadOnly", FieldType.type_bool, "Persistent"))
+                res.Add(New TableField("Firstname", FieldType.text, "ReadOnly"))
+                res.Add(New TableField("Lastname", FieldType.text, "Firstname"))
+                res.Add(New TableField("Company", FieldType.type_MediumText, "Lastname"))
+                res.Add(New TableField("Position", FieldType.text, "Company"))
+                res.Add(New TableField("Email", FieldType.type_MediumText, "Position"))
+                res.Add(New TableField("WebSite", FieldType.type_MediumText, "Email"))
+                res.Add(New TableField("Street", FieldType.text, "WebSite"))
+                res.Add(New TableField("Zip", FieldType.type_smallint, "Street"))
+                res.Add(New TableField("City", FieldType.text, "Zip"))
+                res.Add(New TableField("Country", FieldType.text, "City"))
+                res.Add(New TableField("SDI", FieldType.type_int, "Country"))
+                res.Add(New TableField("Phone1", FieldType.text, "SDI"))
+                res.Add(New TableField("Phone2", FieldType.text, "Phone1"))
+                res.Add(New TableField("Phone3", FieldType.text, "Phone2"))
+                res.Add(New TableField("Phone4", FieldType.text, "Phone3"))
+                res.Add(New TableField("Entity", FieldType.text, "Phone4"))
+                res.Add(New TableField("AccountSlot", FieldType.type_int, "Entity"))
+                res.Add(New TableField("IsPresenceRelevant", FieldType.type_bool, "AccountSlot"))
+                res.Add(New TableField("Remark", FieldType.type_MediumText, "IsPresenceRelevant"))
+                res.Add(New TableField("CreatedDate", FieldType.type_datetime, "Remark"))
+                res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "CreatedDate", True))
+                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), res)
+            End Sub
+
+            ''' <summary>
+            ''' FileBytes stores the file content itself, next to its name, size and date.
+            ''' </summary>
+            Private Shared Sub files()
+                Dim res As New ArrayList
+                res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
+                res.Add(New TableField("SchemeGUID", FieldType.type_guid, "GUID"))
+                res.Add(New TableField("FileName", FieldType.text, "SchemeGUID"))
+                res.Add(New TableField("FileSize", FieldType.type_fileSize, "FileName"))
+                res.Add(New TableField("FileDate", FieldType.type_datetime, "FileSize"))
+                res.Add(New TableField("FileBytes", FieldType.type_blob, "FileDate"))
+                res.Add(New TableField("CreatedDate", FieldType.type_datetime, "FileBytes"))
+                res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "CreatedDate", True))
+                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_files), res)
+            End Sub
+
+            Private Shared Sub forms()
+                Dim res As New ArrayList
+                res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
+                res.Add(New TableField("isActive", FieldType.type_bool, "GUID"))
+                res.Add(New TableField("formType", FieldType.type_int, "isActive"))
+                res.Add(New TableField("description", FieldType.text, "formType"))
+
+                res.Add(New TableField("content", FieldType.type_MediumText, "description"))
+                res.Add(New TableField("width", FieldType.type_single, "content"))
+                res.Add(New TableField("height", FieldType.type_single, "width"))
+                res.Add(New TableField("positioning", FieldType.type_int, "height"))
+
+                res.Add(New TableField("Deleted", FieldType.type_bool, "positioning"))
+                res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
+                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), res)
+            End Sub
+
+            Private Shared Sub groups()
+                Dim res As New ArrayList
+                res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
+                res.Add(New TableField("SchemeGUID", FieldType.type_guid, "GUID"))
+                res.Add(New TableField("active", FieldType.type_bool, "SchemeGUID"))
+                res.Add(New TableField("description", FieldType.text, "active"))
+                res.Add(New TableField("priorPoll", FieldType.type_bool, "description"))
+                res.Add(New TableField("pollIndex", FieldType.type_int, "priorPoll"))
+                res.Add(New TableField("params", FieldType.type_MediumText, "pollForceMessage"))
+                res.Add(New TableField("Deleted", FieldType.type_bool, "params"))
+                res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
+
+                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), res)
+            End Sub
+
+            ''' <summary>
+            ''' Builds the log table's field list and also changes two columns directly with ALTER
+            ''' statements before the table check.
+            ''' </summary>
+            Private Shared Sub logs()
+                ' The name is looked up once because both ALTER statements and CheckDBTable use
+                ' it.
+                Dim tableName = DB.GetTableName(AutoprovConsts.dbTables.ninja_logs)
+                Dim res As New ArrayList
+                res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
+                res.Add(New TableField("schemeGUID", FieldType.type_guid, "GUID"))
+                res.Add(New TableField("accountGUID", FieldType.type_guid, "SchemeGUID"))
+                res.Add(New TableField("reqID", FieldType.type_guid, "accountGUID"))
+                res.Add(New TableField("reqLIC", FieldType.text, "reqID"))
+                res.Add(New TableField("reqLCID", FieldType.type_guid, "reqLIC"))
+                res.Add(New TableField("LicenseKey", FieldType.type_guid, "reqLCID"))
+                res.Add(New TableField("VersionID", FieldType.type_guid, "LicenseKey"))
+                res.Add(New TableField("WindowsUser", FieldType.text, "VersionID"))
+                res.Add(New TableField("LocalIP", FieldType.type_guid, "WindowsUser"))
+                res.Add(New TableField("reqDisplayName", FieldType.text, "LocalIP"))
+                res.Add(New TableField("reqUsername", FieldType.text, "reqDisplayName"))
+                res.Add(New TableField("reqAuthUsername", FieldType.text, "reqUsername"))
+                res.Add(New TableField("reqPassword", FieldType.text, "reqAuthUsername"))
+                res.Add(New TableField("reqIntUsername", FieldType.text, "reqPassword"))
+                res.Add(New TableField("reqIntPassword", FieldType.text, "reqIntUsername"))
+                res.Add(New TableField("errorIndex", FieldType.type_int, "reqIntPassword"))
+                res.Add(New TableField("responseParams", FieldType.type_MediumText, "errorIndex"))
+                res.Add(New TableField("CreatedDate", FieldType.type_datetime, "responseParams"))
+                res.Add(New TableField("Deleted", FieldType.type_bool, "CreatedDate"))
+                res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
+
+                ' Any error from this statement, such as the table or column not existing yet on a
+                ' first run, is discarded and the method goes on.
+                Try
+                    ' This runs before CheckDBTable, so an existing reqLIC column is already
+                    ' VARCHAR(255) NOT NULL with an empty-string default when the field list is
+                    ' compared.
+                    Dim modifySql = String.Format("ALTER TABLE {0} MODIFY {1} {2} NOT NULL DEFAULT '';", tableName,
+                                     "reqLIC",
+                                     "VARCHAR(255)")
+                    HelpersObnorelPublic.SQL2.ExecuteCommand(modifySql)
+                Catch ex As Exception
+
+                End Try
+
+                ' Errors are discarded here too, so a table that has no reqID column does not stop
+                ' the method.
+                Try
+                    Dim dropSql = String.Format("ALTER TABLE {0} DROP reqID;",
+                                     tableName)
+                    HelpersObnorelPublic.SQL2.ExecuteCommand(dropSql)
+                Catch ex As Exception
+
+                End Try
+
+                ' The table check runs only after both ALTER statements have been tried, whether
+                ' they succeeded or not.
+                HelpersObnorelPublic.SQL2.CheckDBTable(tableName, res)
+            End Sub
+
+            ''' <summary>
+            ''' This table has no Deleted or RoboTimeStamp column, unlike most of the tables checked
+            ''' here.
+            ''' </summary>
+            Private Shared Sub message_editor()
+                Dim res As New ArrayList
+                res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
+                res.Add(New TableField("Message", FieldType.type_MediumText, "GUID"))
+                res.Add(New TableField("Width", FieldType.type_single, "Message"))
+                res.Add(New TableField("Height", FieldType.type_single, "Width"))
+                res.Add(New TableField("Modal", FieldType.type_bool, "Height"))
+                res.Add(New TableField("FadeInMS", FieldType.type_long, "Modal"))
+                res.Add(New TableField("FormBorder", FieldType.type_bool, "FadeInMS"))
+                res.Add(New TableField("Position", FieldType.type_int, "FormBorder"))
+                res.Add(New TableField("TopMost", FieldType.type_bool, "Position"))
+                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), res)
+            End Sub
+
+            Private Shared Sub messages()
+                Dim res As New ArrayList
+                res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
+                res.Add(New TableField("active", FieldType.type_bool, "GUID"))
+                res.Add(New TableField("messageType", FieldType.type_int, "active"))
+                res.Add(New TableField("LCID", FieldType.type_smallint, "messageType")) ' Wird nicht benötigt anbindung nur über die Message ID
+                res.Add(New TableField("messageId", FieldType.type_largetext, "LCID"))
+                res.Add(New TableField("messageXML", FieldType.type_MediumText, "messageId"))
+                res.Add(New TableField("Deleted", FieldType.type_bool, "messageXML"))
+                res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
+                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), res)
+            End Sub
+
+            ''' <summary>
+            ''' paramsType and lcid use the same byte-enum and smallint types that poll_requests and
+            ''' messages use for similar values.
+            ''' </summary>
+            Private Shared Sub params()
+                Dim res As New ArrayList
+                res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
+                res.Add(New TableField("SchemeGUID", FieldType.type_guid, "GUID"))
+                res.Add(New TableField("active", FieldType.type_bool, "SchemeGUID"))
+                res.Add(New TableField("paramsType", FieldType.enum_byte, "active"))
+                res.Add(New TableField("lcid", FieldType.type_smallint, "paramsType"))
+                res.Add(New TableField("messageType", FieldType.type_int, "lcid"))
+                res.Add(New TableField("params", FieldType.type_text_large, "messageType"))
+                res.Add(New TableField("Deleted", FieldType.type_bool, "messageXML"))
+                res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
+
+                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_params), res)
+            End Sub
+
+            Private Shared Sub poll_requests()
+                ' The name is kept because CheckDBTable, GetPrimaryKeys and AddPrimaryKeys all
+                ' need it.
+                Dim tbl_name = DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests)
+                Dim res As New ArrayList
+                ' Unlike the other tables, this one has no GUID column; LICID and SchemeGUID
+                ' together form the key that is checked below.
+                res.Add(New TableField("LICID", FieldType.text, , , , True))
+                res.Add(New TableField("LCID", FieldType.enum_byte, "LICID"))
+                res.Add(New TableField("SchemeGUID", FieldType.type_guid, "LCID", , , True))
+                res.Add(New TableField("AccountGUID", FieldType.type_guid, "SchemeGUID"))
+                res.Add(New TableField("PollDate", FieldType.type_datetime, "AccountGUID"))
+                HelpersObnorelPublic.SQL2.CheckDBTable(tbl_name, res)
+
+                ' The key check runs after CheckDBTable, so both key columns already exist when
+                ' they are made part of the primary key.
+                Dim keys = GetPrimaryKeys(tbl_name)
+                ' Or evaluates both Contains calls, so the key is rebuilt when either LICID or
+                ' SchemeGUID is missing from the primary key, not only when both are.
+                If Not keys.Contains("LICID") Or Not keys.Contains("SchemeGUID") Then
+                    ' The list is cleared so AddPrimaryKeys receives exactly LICID and SchemeGUID,
+                    ' in that order, whatever other key columns were returned.
+                    keys.Clear()
+                    keys.Add("LICID")
+                    keys.Add("SchemeGUID")
+                    AddPrimaryKeys(tbl_name, keys)
+                End If
+
+            End Sub
+
+        End Class
+    End Class
+
+End Class
+End Namespace
