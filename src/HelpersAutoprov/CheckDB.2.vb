@@ -26,7 +26,7 @@ Namespace HelpersAutoprov
 
                     ' The name comes from the dbTables entry rather than a literal, so these
                     ' layouts follow whatever GetTableName returns for each entry.
-                    HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_reload), tableFields)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_reload), tableFields)
                 End Sub
 
                 Private Shared Sub poll_messages()
@@ -46,13 +46,13 @@ Namespace HelpersAutoprov
                     tableFields.Add(New TableField("Deleted", FieldType.bool, "CreatedDate", False, 0))
                     tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "Deleted"))
 
-                    HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_messages), tableFields)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_messages), tableFields)
                 End Sub
 
                 Private Shared Sub poll_counter()
                     ' The name is resolved once into a local. Apart from that, this follows the
                     ' same pattern as the other tables.
-                    Dim tableName As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_counter)
+                    Dim tableName As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_counter)
 
                     Dim tableFields As New ArrayList()
                     tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True))
@@ -78,7 +78,7 @@ Namespace HelpersAutoprov
                     tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "IsLite"))
                     tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate"))
 
-                    HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_incoming), tableFields)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_incoming), tableFields)
                 End Sub
 
                 Private Shared Sub poll_incoming_month_distinct()
@@ -98,7 +98,7 @@ Namespace HelpersAutoprov
                     tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "CreatedDateMonth"))
                     tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate"))
 
-                    HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_incoming_month_distinct), tableFields)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_incoming_month_distinct), tableFields)
                 End Sub
 
                 Private Shared Sub poll_incoming_calculation_lite_pdf()
@@ -111,7 +111,7 @@ Namespace HelpersAutoprov
                     tableFields.Add(New TableField("PDF", FieldType.longtext))
                     tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp))
 
-                    HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.poll_incoming_calculation_lite_pdf), tableFields)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.poll_incoming_calculation_lite_pdf), tableFields)
                 End Sub
 
                 Private Shared Sub schemes()
@@ -144,7 +144,7 @@ Namespace HelpersAutoprov
                     ' license-key table do. The poll tables leave it out.
                     tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "Deleted", True))
 
-                    HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_schemes), tableFields)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_schemes), tableFields)
                 End Sub
 
                 Private Shared Sub db_logs()
@@ -160,19 +160,19 @@ Namespace HelpersAutoprov
                     ' flag reaches the fourth parameter.
                     tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True))
 
-                    HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_db_logs), tableFields)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_db_logs), tableFields)
                 End Sub
 
                 Public Shared Sub ninja_keys_license_INTERNAL_removed_keys()
                     ' Passing True includes the four CustomerGUID and Shop columns in the
                     ' removed-keys table.
-                    Call ninja_keys_license_codes(True, DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_INTERNAL_removed_keys))
+                    Call ninja_keys_license_codes(True, HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_INTERNAL_removed_keys))
                 End Sub
 
                 Public Shared Sub ninja_keys_license_INTERNAL_removed_phoneids()
                     ' This removed-phoneids table is defined by ninja_keys_license_codes_phoneids,
                     ' not by the layout below.
-                    Call ninja_keys_license_codes_phoneids(DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_INTERNAL_removed_phoneids))
+                    Call ninja_keys_license_codes_phoneids(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_INTERNAL_removed_phoneids))
                 End Sub
 
                 Private Shared Sub ninja_keys_license_codes(useInternRequest As Boolean, tableName As String)

@@ -1,6 +1,6 @@
-Imports ObnorelPublic.Enums
-Imports ObnorelPublic.EnumsObnorelPublic
-Imports ObnorelPublic
+Imports HelpersObnorelPublic.Enums
+Imports HelpersObnorelPublic.EnumsObnorelPublic
+Imports HelpersObnorelPublic
 
 Namespace HelpersAutoprov
 Partial Public Class Queries
@@ -44,7 +44,7 @@ Partial Public Class Queries
                 res.Add(New TableField("Remark", FieldType.type_MediumText, "IsPresenceRelevant"))
                 res.Add(New TableField("CreatedDate", FieldType.type_datetime, "Remark"))
                 res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "CreatedDate", True))
-                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), res)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), res)
             End Sub
 
             ''' <summary>
@@ -60,7 +60,7 @@ Partial Public Class Queries
                 res.Add(New TableField("FileBytes", FieldType.type_blob, "FileDate"))
                 res.Add(New TableField("CreatedDate", FieldType.type_datetime, "FileBytes"))
                 res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "CreatedDate", True))
-                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_files), res)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_files), res)
             End Sub
 
             Private Shared Sub forms()
@@ -77,7 +77,7 @@ Partial Public Class Queries
 
                 res.Add(New TableField("Deleted", FieldType.type_bool, "positioning"))
                 res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
-                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), res)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), res)
             End Sub
 
             Private Shared Sub groups()
@@ -92,7 +92,7 @@ Partial Public Class Queries
                 res.Add(New TableField("Deleted", FieldType.type_bool, "params"))
                 res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
 
-                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), res)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), res)
             End Sub
 
             ''' <summary>
@@ -102,7 +102,7 @@ Partial Public Class Queries
             Private Shared Sub logs()
                 ' The name is looked up once because both ALTER statements and CheckDBTable use
                 ' it.
-                Dim tableName = DB.GetTableName(AutoprovConsts.dbTables.ninja_logs)
+                Dim tableName = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_logs)
                 Dim res As New ArrayList
                 res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
                 res.Add(New TableField("schemeGUID", FieldType.type_guid, "GUID"))
@@ -170,7 +170,7 @@ Partial Public Class Queries
                 res.Add(New TableField("FormBorder", FieldType.type_bool, "FadeInMS"))
                 res.Add(New TableField("Position", FieldType.type_int, "FormBorder"))
                 res.Add(New TableField("TopMost", FieldType.type_bool, "Position"))
-                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), res)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), res)
             End Sub
 
             Private Shared Sub messages()
@@ -183,7 +183,7 @@ Partial Public Class Queries
                 res.Add(New TableField("messageXML", FieldType.type_MediumText, "messageId"))
                 res.Add(New TableField("Deleted", FieldType.type_bool, "messageXML"))
                 res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
-                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), res)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), res)
             End Sub
 
             ''' <summary>
@@ -202,13 +202,13 @@ Partial Public Class Queries
                 res.Add(New TableField("Deleted", FieldType.type_bool, "messageXML"))
                 res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
 
-                HelpersObnorelPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_params), res)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_params), res)
             End Sub
 
             Private Shared Sub poll_requests()
                 ' The name is kept because CheckDBTable, GetPrimaryKeys and AddPrimaryKeys all
                 ' need it.
-                Dim tbl_name = DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests)
+                Dim tbl_name = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests)
                 Dim res As New ArrayList
                 ' Unlike the other tables, this one has no GUID column; LICID and SchemeGUID
                 ' together form the key that is checked below.

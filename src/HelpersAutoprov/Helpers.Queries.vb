@@ -11,8 +11,8 @@ Partial Public Class Queries
     Public Class Licensing
 
         Private DOITDOIT As Object
-        Private Shared dbTableCodes As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes)
-        Private Shared dbTablePhoneIds As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_phoneids)
+        Private Shared dbTableCodes As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes)
+        Private Shared dbTablePhoneIds As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_phoneids)
 
         Private Shared Function SqlText(ByVal value As String) As String
 

@@ -28,7 +28,7 @@ Public Class Params
 
             If errorParams > "" Then
 
-                params = GetCleanParams(errorParams)
+                onlyParams = GetCleanParams(errorParams)
 
             End If
 
@@ -804,7 +804,7 @@ Public Class Params
         Next
 
         Dim outParams As New System.Text.StringBuilder
-        outParams.Append("\SkipList")
+        outParams.Append("\SkipList=")
 
         For Each param As STRUCT_PARAM In listNew
 

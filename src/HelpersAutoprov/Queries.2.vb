@@ -12,7 +12,7 @@ Partial Public Class Queries
             ''' <summary>
             ''' This is the only table method here that takes its table name as an argument, so the
             ''' same column layout can be checked under any name the caller passes. The other
-            ''' methods look their names up through DB.GetTableName.
+            ''' methods look their names up through HelpersAutoprov.DB.GetTableName.
             ''' </summary>
             Private Shared Sub ninja_keys_license_codes_phoneids(tableName As String)
 
@@ -57,7 +57,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("Params", FieldType.long_text, "IsActive", False, "", False, False, ""))
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "Params", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_params), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_params), tableFields)
             End Sub
 
             Private Shared Sub ninja_keys_license_codes_logs()
@@ -72,7 +72,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("CommentString", FieldType.long_text, "ReasonString", False, "", False, False, ""))
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_logs), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_logs), tableFields)
             End Sub
 
             ''' <summary>
@@ -99,7 +99,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("User", FieldType.medium_string, "WinUser", False, "", False, False, ""))
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.license_check_yoda), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.license_check_yoda), tableFields)
             End Sub
 
             ''' <summary>
@@ -113,7 +113,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("MachineID", FieldType.medium_string, "SchemeGUID", False, "", False, False, ""))
                 tableFields.Add(New TableField("LicensingWindowShown", FieldType.short_datetime, "MachineID", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.license_check_show_licensing_window), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.license_check_show_licensing_window), tableFields)
             End Sub
 
             ''' <summary>
@@ -128,7 +128,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("PhoneId", FieldType.medium_string, "LicenseKey", False, "", False, False, ""))
                 tableFields.Add(New TableField("DeletedDate", FieldType.long_string, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.sync_phoneids_deletes), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.sync_phoneids_deletes), tableFields)
             End Sub
 
             ''' <summary>
@@ -143,7 +143,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("OldPhoneIdGUID", FieldType.guid, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("NewPhoneIdGUID", FieldType.guid, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.sync_phoneids_updates), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.sync_phoneids_updates), tableFields)
             End Sub
 
             ''' <summary>
@@ -162,7 +162,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("ServerSyncSuccessfull", FieldType.short_datetime, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RequestURI", FieldType.long_text, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.logs_poll_force_demo), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.logs_poll_force_demo), tableFields)
             End Sub
 
             ''' <summary>
@@ -176,7 +176,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("IPAddresses", FieldType.long_text, "Description", False, "", False, False, ""))
                 tableFields.Add(New TableField("SchemeGUIDs", FieldType.long_text, "IPAddresses", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_api_ip_restrictions), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_api_ip_restrictions), tableFields)
             End Sub
 
             ''' <summary>
@@ -190,7 +190,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 ' This uses the ninja_xwcg_params entry, not an entry named after this method.
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_xwcg_params), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_xwcg_params), tableFields)
             End Sub
 
             ''' <summary>
@@ -208,7 +208,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("moduleName", FieldType.medium_string, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_xwcg_modules), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_xwcg_modules), tableFields)
             End Sub
 
 
@@ -222,7 +222,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("Company", FieldType.long_text, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_customers), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_customers), tableFields)
             End Sub
 
             ''' <summary>
@@ -244,7 +244,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("LicenseKey", FieldType.guid, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license), tableFields)
             End Sub
 
             ''' <summary>
@@ -267,7 +267,7 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("DateOfTermination", FieldType.long_string, "LicenseKey", False, "", False, False, ""))
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "DateOfTermination", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_history), tableFields)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_history), tableFields)
             End Sub
 
         End Class

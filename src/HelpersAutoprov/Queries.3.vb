@@ -31,7 +31,7 @@ Partial Public Class Queries
                 ' In every MySQL list, RoboTimeStamp is the only field with the fourth argument
                 ' set to True.
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_keys_request_license_terminations), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_terminations), f)
             End Sub
             ''' <summary>
             ''' The fields match the terminations table up to LicenseKey except that InvoiceNumber
@@ -55,7 +55,7 @@ Partial Public Class Queries
                 f.Add(New TableField("CalculationDays", FieldType.DateTimeSmall, "Quantity", False, "", False, False, ""))
                 f.Add(New TableField("CalculationMonth", FieldType.DateTimeDate, "CalculationDays", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_keys_request_license_calculation), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_calculation), f)
             End Sub
             ''' <summary>
             ''' In this list and every later MySQL list the third argument is always empty. The only
@@ -73,7 +73,7 @@ Partial Public Class Queries
                 f.Add(New TableField("Quantity", FieldType.int, "", False, "", False, False, ""))
                 f.Add(New TableField("CalculationMonth", FieldType.DateTimeDate, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_keys_request_license_calculation_updates), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_calculation_updates), f)
             End Sub
             ''' <summary>
             ''' Same fields as the updates table minus Quantity.
@@ -88,7 +88,7 @@ Partial Public Class Queries
                 f.Add(New TableField("LicenseKey", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("CalculationMonth", FieldType.DateTimeDate, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_keys_request_license_calculation_cancellations), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_calculation_cancellations), f)
             End Sub
             ''' <summary>
             ''' This table has no LicenseKey, InvoiceNumber or CustomerNumber field; its rows are
@@ -103,7 +103,7 @@ Partial Public Class Queries
                 f.Add(New TableField("CalculationMonth", FieldType.DateTimeDate, "", False, "", False, False, ""))
                 f.Add(New TableField("PDF", FieldType.longbinary, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_keys_request_license_calculation_hardcopy), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_calculation_hardcopy), f)
             End Sub
             ''' <summary>
             ''' UnitPrice here and in the calculation table both use FieldType.double.
@@ -117,7 +117,7 @@ Partial Public Class Queries
                 f.Add(New TableField("CalculationStart", FieldType.DateTimeDate, "", False, "", False, False, ""))
                 f.Add(New TableField("UnitPrice", FieldType.double, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_keys_license_pricing), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_pricing), f)
             End Sub
             ''' <summary>
             ''' Unlike the calculation tables, this one has no CustomerGUID field; it carries
@@ -137,7 +137,7 @@ Partial Public Class Queries
                 f.Add(New TableField("ErrorString", FieldType.string, "", False, "", False, False, ""))
                 f.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_keys_license_error_logs), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_error_logs), f)
             End Sub
         End Class
 #End Region
@@ -192,7 +192,7 @@ Partial Public Class Queries
                 f.Add(New TableField("Deleted", FieldType.boolean, "0", False))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
 
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_configuration), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), f)
             End Sub
 
             Private Shared Sub App_Settings()
@@ -205,7 +205,7 @@ Partial Public Class Queries
                 f.Add(New TableField("SettingData", FieldType.longbinary, "", False))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
 
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_app_settings), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), f)
             End Sub
 
             ''' <summary>
@@ -225,14 +225,14 @@ Partial Public Class Queries
                 f.Add(New TableField("Firstname", FieldType.text, "", False))
                 f.Add(New TableField("Lastname", FieldType.text, "", False))
                 f.Add(New TableField("Email", FieldType.string, "", False))
-                ' CreatedDate gets a value that Common.OleDbDate builds from Date.MinValue, where
+                ' CreatedDate gets a value that HelpersObnorelPublic.Common.OleDbDate builds from Date.MinValue, where
                 ' RoboTimeStamp gets an empty string. Autobackup gives its CreatedDate the same
                 ' value.
-                f.Add(New TableField("CreatedDate", FieldType.timestamp, Common.OleDbDate(Date.MinValue, True), False))
+                f.Add(New TableField("CreatedDate", FieldType.timestamp, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False))
                 f.Add(New TableField("Deleted", FieldType.boolean, "0", False))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
 
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_agents), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), f)
             End Sub
 
             ''' <summary>
@@ -255,7 +255,7 @@ Partial Public Class Queries
                 f.Add(New TableField("Deleted", FieldType.boolean, "0", False))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
 
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_accounts), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), f)
             End Sub
 
             ''' <summary>
@@ -273,7 +273,7 @@ Partial Public Class Queries
                 f.Add(New TableField("Password", FieldType.text, "", False))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
 
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_account_credentials), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), f)
             End Sub
 
             Private Shared Sub Autobackup()
@@ -285,9 +285,9 @@ Partial Public Class Queries
                 f.Add(New TableField("CntTables", FieldType.int, "", False))
                 f.Add(New TableField("CntRows", FieldType.int, "", False))
                 f.Add(New TableField("CntErrors", FieldType.int, "", False))
-                f.Add(New TableField("CreatedDate", FieldType.timestamp, Common.OleDbDate(Date.MinValue, True), False))
+                f.Add(New TableField("CreatedDate", FieldType.timestamp, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False))
 
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_autobackup), f)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), f)
             End Sub
 
         End Class

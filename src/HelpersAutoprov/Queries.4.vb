@@ -9,7 +9,7 @@ Partial Public Class Queries
 
             ''' <summary>
             ''' Each routine lists a table's columns in an ArrayList and passes them with the table
-            ''' name from DB.GetTableName to CheckDBTable. The third argument is the default and the
+            ''' name from HelpersAutoprov.DB.GetTableName to CheckDBTable. The third argument is the default and the
             ''' fourth marks the key; every table here has exactly one key column.
             ''' </summary>
             Private Shared Sub contact_groups()
@@ -25,7 +25,7 @@ Partial Public Class Queries
                 G.Add(New TableField("Designation", FieldType.ftVarchar, "", False))
                 G.Add(New TableField("CreatedDate", FieldType.ftDate, "", False))
                 G.Add(New TableField("RoboTimeStamp", FieldType.ftDate, "", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), G)
             End Sub
 
             Private Shared Sub contacts()
@@ -57,7 +57,7 @@ Partial Public Class Queries
                 G.Add(New TableField("Remark", FieldType.ftText, "", False))
                 G.Add(New TableField("CreatedDate", FieldType.ftDate, "", False))
                 G.Add(New TableField("RoboTimeStamp", FieldType.ftDate, "", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), G)
             End Sub
 
             Private Shared Sub files()
@@ -70,9 +70,9 @@ Partial Public Class Queries
                 ' New Date is the zero date, 1 January 0001 at midnight, not the current time. The
                 ' default is therefore a fixed value, and rows that omit CreatedDate get that
                 ' date.
-                G.Add(New TableField("CreatedDate", FieldType.ftDate, Common.OleDbDate(New Date, True), False))
+                G.Add(New TableField("CreatedDate", FieldType.ftDate, HelpersObnorelPublic.Common.OleDbDate(New Date, True), False))
                 G.Add(New TableField("RoboTimeStamp", FieldType.ftDate, "", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_files), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_files), G)
             End Sub
 
             ''' <summary>
@@ -92,7 +92,7 @@ Partial Public Class Queries
                 ' Deleted defaults to 0, so rows inserted without this column read as not deleted.
                 G.Add(New TableField("Deleted", FieldType.ftBoolean, "0", False))
                 G.Add(New TableField("RoboTimeStamp", FieldType.ftDate, "", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), G)
             End Sub
 
             Private Shared Sub groups()
@@ -106,7 +106,7 @@ Partial Public Class Queries
                 G.Add(New TableField("params", FieldType.ftText, "", False))
                 G.Add(New TableField("Deleted", FieldType.ftBoolean, "0", False))
                 G.Add(New TableField("RoboTimeStamp", FieldType.ftDate, "", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), G)
             End Sub
 
             ''' <summary>
@@ -135,10 +135,10 @@ Partial Public Class Queries
                 G.Add(New TableField("errorIndex", FieldType.ftBigInt, "0", False))
                 G.Add(New TableField("responseParams", FieldType.ftText, "", False))
                 ' This gets the same zero-date default as files.CreatedDate, not the insert time.
-                G.Add(New TableField("CreatedDate", FieldType.ftDate, Common.OleDbDate(New Date, True), False))
+                G.Add(New TableField("CreatedDate", FieldType.ftDate, HelpersObnorelPublic.Common.OleDbDate(New Date, True), False))
                 G.Add(New TableField("Deleted", FieldType.ftBoolean, "0", False))
                 G.Add(New TableField("RoboTimeStamp", FieldType.ftDate, "", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_logs), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_logs), G)
             End Sub
 
             ''' <summary>
@@ -158,7 +158,7 @@ Partial Public Class Queries
                 G.Add(New TableField("FormBorder", FieldType.ftBoolean, "0", False))
                 G.Add(New TableField("Position", FieldType.ftDouble, "0", False))
                 G.Add(New TableField("TopMost", FieldType.ftBoolean, "0", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), G)
             End Sub
 
             Private Shared Sub messages()
@@ -173,7 +173,7 @@ Partial Public Class Queries
                 G.Add(New TableField("messageXML", FieldType.ftText, "", False))
                 G.Add(New TableField("Deleted", FieldType.ftBoolean, "0", False))
                 G.Add(New TableField("RoboTimeStamp", FieldType.ftDate, "", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), G)
             End Sub
 
             Private Shared Sub params()
@@ -189,7 +189,7 @@ Partial Public Class Queries
                 G.Add(New TableField("params", FieldType.ftText, "", False))
                 G.Add(New TableField("Deleted", FieldType.ftBoolean, "0", False))
                 G.Add(New TableField("RoboTimeStamp", FieldType.ftDate, "", False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_params), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_params), G)
             End Sub
 
             ''' <summary>
@@ -206,8 +206,8 @@ Partial Public Class Queries
                 G.Add(New TableField("AccountGUID", FieldType.ftGUID, "", False))
                 ' PollDate defaults to the zero date, so a row inserted without it looks older
                 ' than any real poll.
-                G.Add(New TableField("PollDate", FieldType.ftDate, Common.OleDbDate(New Date, True), False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests), G)
+                G.Add(New TableField("PollDate", FieldType.ftDate, HelpersObnorelPublic.Common.OleDbDate(New Date, True), False))
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests), G)
             End Sub
 
             Private Shared Sub poll_reload()
@@ -218,9 +218,9 @@ Partial Public Class Queries
                 G.Add(New TableField("AccountGUID", FieldType.ftGUID, "", False))    'hier Anwender GUID eintragen....
                 ' PollDateLimit defaults to the zero date. A row inserted without an explicit
                 ' limit therefore already has a limit in the past.
-                G.Add(New TableField("PollDateLimit", FieldType.ftDate, Common.OleDbDate(New Date, True), False))
+                G.Add(New TableField("PollDateLimit", FieldType.ftDate, HelpersObnorelPublic.Common.OleDbDate(New Date, True), False))
 
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_reload), G)
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_reload), G)
             End Sub
 
             Private Shared Sub poll_messages()
@@ -235,9 +235,9 @@ Partial Public Class Queries
                 G.Add(New TableField("MessageLevel", FieldType.ftBigInt, "0", False))
                 ' Both dates default to the zero date from New Date, not to the insert time.
                 ' MessageDateLimit therefore starts in the past unless it is set.
-                G.Add(New TableField("MessageDateLimit", FieldType.ftDate, Common.OleDbDate(New Date, True), False))
-                G.Add(New TableField("CreatedDate", FieldType.ftDate, Common.OleDbDate(New Date, True), False))
-                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_messages), G)
+                G.Add(New TableField("MessageDateLimit", FieldType.ftDate, HelpersObnorelPublic.Common.OleDbDate(New Date, True), False))
+                G.Add(New TableField("CreatedDate", FieldType.ftDate, HelpersObnorelPublic.Common.OleDbDate(New Date, True), False))
+                SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_messages), G)
             End Sub
 
         End Class

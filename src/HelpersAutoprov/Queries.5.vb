@@ -1,17 +1,15 @@
-Imports TerziusPublic
-Imports TerziusPublic.Html
+Imports HelpersObnorelPublic
 Imports DB = HelpersAutoprov.DB
-Imports HelpersTerziusPublic
-Imports HelpersTerziusPublic.CommonConst
+Imports HelpersObnorelPublic.CommonConst
 Imports System.Web
-Imports HelpersTerziusPublic.SQL2.OleDB.CheckDB
+Imports HelpersObnorelPublic.SQL2.OleDB.CheckDB
 
 Namespace HelpersAutoprov
     Partial Public Class Queries
         Partial Public Class CheckDB
 
             Partial Private Class OleDB
-                Inherits HelpersTerziusPublic.SQL2.OleDB.CheckDB
+                Inherits HelpersObnorelPublic.SQL2.OleDB.CheckDB
 
                 ''' <summary>
                 ''' CheckDBTable receives the whole column list in one call, so every column this
@@ -28,13 +26,13 @@ Namespace HelpersAutoprov
                     ' The default is built from DateTime.MinValue by the shared OleDbDate helper
                     ' instead of being written as a literal, so it always follows that helper's
                     ' date format. db_logs below gives CreatedDate no default at all.
-                    check.Add(New TableField("CreatedDate", FieldType.shortDate, HelpersTerziusPublic.Common.OleDbDate(DateTime.MinValue, True), False))
+                    check.Add(New TableField("CreatedDate", FieldType.shortDate, HelpersObnorelPublic.Common.OleDbDate(DateTime.MinValue, True), False))
                     check.Add(New TableField("RoboTimeStamp", FieldType.shortDate, "", False))
 
-                    ' The physical table name comes from DB.GetTableName for the enum member, so
+                    ' The physical table name comes from HelpersAutoprov.DB.GetTableName for the enum member, so
                     ' the list above is compared against that resolved name and not against a
                     ' literal.
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_counter), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_counter), check)
                 End Sub
 
                 Private Shared Sub schemes()
@@ -57,7 +55,7 @@ Namespace HelpersAutoprov
                     check.Add(New TableField("maxLicences", FieldType.IntegerLong, "0", False))
                     ' validUntil uses the same DateTime.MinValue-based default as CreatedDate in
                     ' poll_counter.
-                    check.Add(New TableField("validUntil", FieldType.shortDate, HelpersTerziusPublic.Common.OleDbDate(DateTime.MinValue, True), False))
+                    check.Add(New TableField("validUntil", FieldType.shortDate, HelpersObnorelPublic.Common.OleDbDate(DateTime.MinValue, True), False))
                     check.Add(New TableField("forceDisplayName", FieldType.bit, "0", False))
                     check.Add(New TableField("forceUsername", FieldType.bit, "0", False))
                     check.Add(New TableField("forceAuthUsername", FieldType.bit, "0", False))
@@ -68,7 +66,7 @@ Namespace HelpersAutoprov
                     check.Add(New TableField("Deleted", FieldType.bit, "0", False))
                     check.Add(New TableField("RoboTimeStamp", FieldType.shortDate, "", False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_schemes), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_schemes), check)
                 End Sub
 
                 Private Shared Sub db_logs()
@@ -82,12 +80,12 @@ Namespace HelpersAutoprov
                     check.Add(New TableField("CreatedDate", FieldType.shortDate, "", False))
                     check.Add(New TableField("RoboTimeStamp", FieldType.shortDate, "", False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_db_logs), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_db_logs), check)
                 End Sub
             End Class
 
             Partial Private Class SQLite
-                Inherits HelpersTerziusPublic.SQL2.SQLite.CheckDB
+                Inherits HelpersObnorelPublic.SQL2.SQLite.CheckDB
 
                 ''' <summary>
                 ''' This is the entry point for the SQLite schema. Each call takes no arguments and
@@ -134,7 +132,7 @@ Namespace HelpersAutoprov
                     ' tables use shortDate for the same columns.
                     check.Add(New TableField("RoboTimeStamp", FieldType.text, "", False, False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), check)
                 End Sub
 
                 Private Shared Sub app_settings()
@@ -148,7 +146,7 @@ Namespace HelpersAutoprov
                     check.Add(New TableField("SettingData", FieldType.binary, "", False, False))
                     check.Add(New TableField("RoboTimeStamp", FieldType.text, "", False, False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), check)
                 End Sub
 
                 Private Shared Sub agents()
@@ -168,11 +166,11 @@ Namespace HelpersAutoprov
                     ' This is the same OleDbDate(DateTime.MinValue) default string that the OLE DB
                     ' tables use, stored here in a text column, so both back ends share one
                     ' CreatedDate default value.
-                    check.Add(New TableField("CreatedDate", FieldType.text, HelpersTerziusPublic.Common.OleDbDate(DateTime.MinValue, True), False, False))
+                    check.Add(New TableField("CreatedDate", FieldType.text, HelpersObnorelPublic.Common.OleDbDate(DateTime.MinValue, True), False, False))
                     check.Add(New TableField("Deleted", FieldType.logical, "0", False, False))
                     check.Add(New TableField("RoboTimeStamp", FieldType.text, "", False, False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), check)
                 End Sub
 
                 Private Shared Sub accounts()
@@ -193,7 +191,7 @@ Namespace HelpersAutoprov
                     check.Add(New TableField("Deleted", FieldType.logical, "0", False, False))
                     check.Add(New TableField("RoboTimeStamp", FieldType.text, "", False, False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), check)
                 End Sub
 
                 Private Shared Sub account_credentials()
@@ -209,7 +207,7 @@ Namespace HelpersAutoprov
                     ' This table has no Deleted column, unlike accounts and agents.
                     check.Add(New TableField("RoboTimeStamp", FieldType.text, "", False, False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), check)
                 End Sub
 
                 Private Shared Sub autobackup()
@@ -223,9 +221,9 @@ Namespace HelpersAutoprov
                     check.Add(New TableField("CntErrors", FieldType.logical, "", False, False))
                     ' autobackup ends with CreatedDate and has no RoboTimeStamp or Deleted column,
                     ' unlike the other tables in this class.
-                    check.Add(New TableField("CreatedDate", FieldType.text, HelpersTerziusPublic.Common.OleDbDate(DateTime.MinValue, True), False, False))
+                    check.Add(New TableField("CreatedDate", FieldType.text, HelpersObnorelPublic.Common.OleDbDate(DateTime.MinValue, True), False, False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), check)
                 End Sub
 
                 Private Shared Sub contact_groups()
@@ -245,7 +243,7 @@ Namespace HelpersAutoprov
                     check.Add(New TableField("CreatedDate", FieldType.text, "", False, False))
                     check.Add(New TableField("RoboTimeStamp", FieldType.text, "", False, False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), check)
                 End Sub
 
                 Private Shared Sub contacts()
@@ -283,7 +281,7 @@ Namespace HelpersAutoprov
                     check.Add(New TableField("CreatedDate", FieldType.text, "", False, False))
                     check.Add(New TableField("RoboTimeStamp", FieldType.text, "", False, False))
 
-                    HelpersTerziusPublic.SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), check)
+                    HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), check)
                 End Sub
             End Class
 

@@ -52,7 +52,7 @@ Namespace HelpersAutoprov
                 For Each table In tables
                     ' An empty filter counts every row in the table, including any marked as
                     ' deleted.
-                    cnt += SELECT_COUNT_FROM_TABLE(DB.GetTableName(table), "")
+                    cnt += SELECT_COUNT_FROM_TABLE(HelpersAutoprov.DB.GetTableName(table), "")
                 Next
                 If cnt = 0 Then
                     ' This reads the current request's physical path, so the method has to run
@@ -83,8 +83,8 @@ Namespace HelpersAutoprov
             ''' </summary>
             Private Shared Function UpdateAccountCredentials() As Boolean
                 Dim result As Boolean = False
-                Dim accounts As String = String.Format(DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts))
-                Dim credentials As String = String.Format(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials))
+                Dim accounts As String = String.Format(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts))
+                Dim credentials As String = String.Format(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials))
                 Dim dt_accounts As DataTable = SQL2.SELECT_FROM_TABLE(accounts, "", "")
                 Dim dt_credentials As DataTable = SQL2.SELECT_FROM_TABLE(credentials, "", "")
                 Dim fields_array As New List(Of List(Of FieldValue))
@@ -119,13 +119,13 @@ Namespace HelpersAutoprov
             ''' default row is added next to them.
             ''' </summary>
             Public Shared Sub CheckDefaultConfig()
-                Dim config As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration)
+                Dim config As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration)
                 Dim cnt As Integer = SELECT_COUNT_FROM_TABLE(config, "Deleted=0")
                 If cnt = 0 Then
                     Dim fields As New ArrayList
                     ' A 32-character GUID fits the varchar32 primary key column of the
                     ' configuration table.
-                    Dim guid As String = Common.NewGUID(32)
+                    Dim guid As String = HelpersObnorelPublic.Common.NewGUID(32)
                     fields.Add(New FieldValue("GUID", guid))
                     fields.Add(New FieldValue("active", 1))
                     fields.Add(New FieldValue("AprTemplatePath", "c:\xwcg\xwcg_template.apr"))
@@ -140,11 +140,11 @@ Namespace HelpersAutoprov
             ''' agents are soft-deleted.
             ''' </summary>
             Public Shared Sub CheckDefaultAgent()
-                Dim agents As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_agents)
+                Dim agents As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_agents)
                 Dim cnt As Integer = SELECT_COUNT_FROM_TABLE(agents, "Deleted=0")
                 If cnt = 0 Then
                     Dim fields As New ArrayList
-                    Dim guid As String = Common.NewGUID(32)
+                    Dim guid As String = HelpersObnorelPublic.Common.NewGUID(32)
                     fields.Add(New FieldValue("GUID", guid))
                     fields.Add(New FieldValue("active", 1))
                     fields.Add(New FieldValue("isSuperAdmin", 1))
@@ -168,10 +168,10 @@ Namespace HelpersAutoprov
             ''' </summary>
             <Obsolete()> _
             Public Shared Sub CheckDefaultIPRestrictions()
-                Dim TABLE As String = DB.GetTableName(AutoprovConsts.dbTables.global_ip_restrictions)
+                Dim TABLE As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.global_ip_restrictions)
                 Dim cnt As Integer = SELECT_COUNT_FROM_TABLE(TABLE, "")
                 If cnt = 0 Then
-                    Dim GUID As String = Common.NewGUID(32)
+                    Dim GUID As String = HelpersObnorelPublic.Common.NewGUID(32)
                     ' The IPv4 and IPv6 loopback addresses are stored in one field, separated by a
                     ' semicolon.
                     AutoprovLibs.v2.Queries.Global.Save_Global_IP_Restriction(GUID, "localhost", "127.0.0.1;::1", New Date(1899, 12, 31), "")
@@ -213,8 +213,8 @@ Namespace HelpersAutoprov
                         ninja_keys_license_api_ip_restrictions()
                         ' The license codes table gets the internal-request flag, so its layout
                         ' can depend on whether codes are requested internally.
-                        ninja_keys_license_codes(licensingUseInternRequest, DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes))
-                        ninja_keys_license_codes_phoneids(DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_phoneids))
+                        ninja_keys_license_codes(licensingUseInternRequest, HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes))
+                        ninja_keys_license_codes_phoneids(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_phoneids))
                         ninja_keys_license_codes_params()
                         ninja_keys_license_codes_logs()
                         ninja_keys_license_error_logs()
@@ -259,7 +259,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("UseCryptedParams", FieldType.varchar255, "DownloadFileName", False, "", False, False, ""))
                     fields.Add(New TableField("Deleted", FieldType.int, "UseCryptedParams", False, "", False, False, ""))
                     fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "Deleted", True, "", False, False, ""))
-                    CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), fields)
+                    CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), fields)
                 End Sub
                 Private Shared Sub app_settings()
                     Dim fields As New ArrayList
@@ -273,7 +273,7 @@ Namespace HelpersAutoprov
                     ' tables, but False for RoboTimeStamp in this table.
                     fields.Add(New TableField("SettingData", FieldType.longblob, "SettingValue", True, "", False, False, ""))
                     fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "SettingData", False, "", False, False, ""))
-                    CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), fields)
+                    CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), fields)
                 End Sub
                 Private Shared Sub global_ip_restrictions()
                     Dim fields As New ArrayList
@@ -285,7 +285,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("LastChangeBy", FieldType.varchar32, "CreatedBy", False, "", False, False, ""))
                     ' Unlike the other definitions, RoboTimeStamp names no preceding field here.
                     fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
-                    CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.global_ip_restrictions), fields)
+                    CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.global_ip_restrictions), fields)
                 End Sub
                 Private Shared Sub agents()
                     Dim fields As New ArrayList
@@ -303,7 +303,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("CreatedDate", FieldType.datetime, "Email", False, "", False, False, ""))
                     fields.Add(New TableField("Deleted", FieldType.int, "CreatedDate", False, "", False, False, ""))
                     fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "Deleted", True, "", False, False, ""))
-                    CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), fields)
+                    CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), fields)
                 End Sub
                 Private Shared Sub accounts()
                     Dim fields As New ArrayList
@@ -324,7 +324,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("CRMSecurityToken", FieldType.varchar32, "CostUnit", False, "", False, False, ""))
                     fields.Add(New TableField("Deleted", FieldType.int, "CRMSecurityToken", False, "", False, False, ""))
                     fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "Deleted", True, "", False, False, ""))
-                    CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), fields)
+                    CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), fields)
                 End Sub
                 Private Shared Sub account_credentials()
                     Dim fields As New ArrayList
@@ -340,7 +340,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("AuthUsername", FieldType.varchar128, "Username", False, "", False, False, ""))
                     fields.Add(New TableField("Password", FieldType.varchar128, "AuthUsername", False, "", False, False, ""))
                     fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "Deleted", False, "", False, False, ""))
-                    CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), fields)
+                    CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), fields)
                 End Sub
                 ''' <summary>
                 ''' This table has neither a Deleted flag nor a RoboTimeStamp field. Its rows only
@@ -354,7 +354,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("CntRows", FieldType.bigint, "CntTables", False, "", False, False, ""))
                     fields.Add(New TableField("CntErrors", FieldType.bigint, "CntRows", False, "", False, False, ""))
                     fields.Add(New TableField("CreatedDate", FieldType.datetime, "CntErrors", False, "", False, False, ""))
-                    CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), fields)
+                    CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), fields)
                 End Sub
                 Private Shared Sub contact_groups()
                     Dim fields As New ArrayList
@@ -368,7 +368,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("Designation", FieldType.varchar128, "Expanded", False, "", False, False, ""))
                     fields.Add(New TableField("CreatedDate", FieldType.datetime, "Designation", False, "", False, False, ""))
                     fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate", True, "", False, False, ""))
-                    CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), fields)
+                    CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), fields)
                 End Sub
             End Class
 

@@ -9,7 +9,7 @@ Partial Public Class Queries
 #Region "Create Tables"
             ''' <summary>
             ''' Each sub here describes one table as an ordered list of TableField entries and
-            ''' passes it to the inherited CheckDBTable with the table name from DB.GetTableName.
+            ''' passes it to the inherited CheckDBTable with the table name from HelpersAutoprov.DB.GetTableName.
             ''' The third TableField argument is the column default as text, so numeric defaults are
             ''' written as strings such as "0".
             ''' </summary>
@@ -29,9 +29,9 @@ Partial Public Class Queries
                 fields.Add(New TableField("CreatedDate", FieldType.Date, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
                 fields.Add(New TableField("RoboTimeStamp", FieldType.Date, "", False, False))
 
-                ' The name comes from DB.GetTableName with an enum member rather than a literal,
+                ' The name comes from HelpersAutoprov.DB.GetTableName with an enum member rather than a literal,
                 ' so renaming the physical table has to go through that lookup.
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_files), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_files), fields)
             End Sub
 
             Private Shared Sub forms()
@@ -52,7 +52,7 @@ Partial Public Class Queries
                 ' poll_reload, poll_messages and message_editor have no such column.
                 fields.Add(New TableField("RoboTimeStamp", FieldType.Date, "", False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), fields)
             End Sub
 
             Private Shared Sub groups()
@@ -69,7 +69,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("Deleted", FieldType.Integer, "0", False, False))
                 fields.Add(New TableField("RoboTimeStamp", FieldType.Date, "", False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), fields)
             End Sub
 
             Private Shared Sub logs()
@@ -100,7 +100,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("Deleted", FieldType.Integer, "0", False, False))
                 fields.Add(New TableField("RoboTimeStamp", FieldType.Date, "", False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_logs), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_logs), fields)
             End Sub
 
             Private Shared Sub message_editor()
@@ -117,7 +117,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("Position", FieldType.Integer, "0", False, False))
                 fields.Add(New TableField("TopMost", FieldType.Integer, "0", False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), fields)
             End Sub
 
             Private Shared Sub messages()
@@ -133,7 +133,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("Deleted", FieldType.Integer, "0", False, False))
                 fields.Add(New TableField("RoboTimeStamp", FieldType.Date, "", False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), fields)
             End Sub
 
             Private Shared Sub params()
@@ -148,7 +148,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("Deleted", FieldType.Integer, "0", False, False))
                 fields.Add(New TableField("RoboTimeStamp", FieldType.Date, "", False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_params), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_params), fields)
             End Sub
 
             Private Shared Sub poll_requests()
@@ -161,7 +161,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("AccountGUID", FieldType.String, "", False, False))
                 fields.Add(New TableField("PollDate", FieldType.Date, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests), fields)
             End Sub
 
             Private Shared Sub poll_reload()
@@ -174,7 +174,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("AccountGUID", FieldType.String, "", False, False))
                 fields.Add(New TableField("PollDateLimit", FieldType.Date, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_reload), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_reload), fields)
             End Sub
 
             Private Shared Sub poll_messages()
@@ -194,7 +194,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("MessageDateLimit", FieldType.Date, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
                 fields.Add(New TableField("CreatedDate", FieldType.Date, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_messages), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_messages), fields)
             End Sub
 
             Private Shared Sub poll_counter()
@@ -205,7 +205,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("CreatedDate", FieldType.Date, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
                 fields.Add(New TableField("RoboTimeStamp", FieldType.Date, "", False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_counter), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_counter), fields)
             End Sub
 
             Private Shared Sub schemes()
@@ -240,7 +240,7 @@ Partial Public Class Queries
                 ' The flag-like columns here (active, isBrand, disablePoll, ACSActive and the
                 ' force columns) are Integers defaulting to 0, the same pattern as active in
                 ' groups, messages and params.
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_schemes), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_schemes), fields)
             End Sub
 
             Private Shared Sub db_logs()
@@ -253,7 +253,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("CreatedDate", FieldType.Date, "", False, False))
                 fields.Add(New TableField("RoboTimeStamp", FieldType.Date, "", False, False))
 
-                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_db_logs), fields)
+                CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_db_logs), fields)
             End Sub
 #End Region
 

@@ -84,7 +84,7 @@ Public Class Config
     ''' Empty values are skipped. Count fields are set only when their text is numeric, so
     ''' non-numeric text keeps the caller's value.
     ''' </summary>
-    Public Shared Function GetAppConfiguration(ByRef softwareFolderPath As String, ByRef pageTitle As String, ByRef countAccounts As Integer, ByRef countAgents As Integer, ByRef countAllLogs As Integer, countGroups As Integer, ByRef countLogs As Integer, ByRef countSchemes As Integer) As Boolean
+    Public Shared Function GetAppConfiguration(ByRef softwareFolderPath As String, ByRef pageTitle As String, ByRef countAccounts As Integer, ByRef countAgents As Integer, ByRef countAllLogs As Integer, ByRef countGroups As Integer, ByRef countLogs As Integer, ByRef countSchemes As Integer) As Boolean
         Dim result As Boolean = False
         Dim ds As DataSet = Nothing
         If ReadAppConfiguration(ds) Then

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Web
 Imports System.Reflection
-Imports HelpersTerziusPublic
+Imports HelpersObnorelPublic
 Imports AutoprovLibs.Sandbox.MiaProvisioing
 Imports AutoprovLibs.Sandbox.MiaProvisioing.Structures
 Imports AutoprovLibs.v2
@@ -392,7 +392,7 @@ Partial Public Class Cloud
 
             ''===========================================================================================================================================================
 
-            Dim appendSqlQueries As New List(Of HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute)
+            Dim appendSqlQueries As New List(Of HelpersObnorelPublic.XML.XmlBuilder.XmlNodeAttribute)
             Dim innerXml As String = String.Empty
             Dim sdkExtendedParams As String = String.Empty
 
@@ -404,7 +404,7 @@ Partial Public Class Cloud
                 End If
             Else
                 'get the modifications for the SDKSettings group from xml
-                If requestData IsNot Nothing Then
+                If requestData IsNot Nothing AndAlso license IsNot Nothing Then
                     Dim schemeParams = libParams.GetParams(requestData.SchemeGUID, "")
                     Dim groupSDKSettings = schemeParams.BaseParams.Params.Groups.Find(Function(x) x.GroupId = "SDKSettings")
 
@@ -438,7 +438,7 @@ Partial Public Class Cloud
                         'prepare extended param values
                         sdkParams = Replace(sdkParams, "%%TimeStamp%%", Format(Now, "yyyyMMddHHmmss"))
 
-                        Dim docSql = HelpersTerziusPublic.XML.XmlBuilder.XmlInitXmlDoc("root")
+                        Dim docSql = HelpersObnorelPublic.XML.XmlBuilder.XmlInitXmlDoc("root")
                         docSql.ChildNodes(1).InnerXml = sdkParams
 
                         If docSql.FirstChild.NextSibling.FirstChild IsNot Nothing Then
@@ -446,17 +446,17 @@ Partial Public Class Cloud
                             innerXml = nodeSqlOutput.InnerXml
 
                             For Each attrInner As System.Xml.XmlAttribute In nodeSqlOutput.Attributes
-                                appendSqlQueries.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute(attrInner.Name, attrInner.Value))
+                                appendSqlQueries.Add(New HelpersObnorelPublic.XML.XmlBuilder.XmlNodeAttribute(attrInner.Name, attrInner.Value))
                             Next
                         End If
                     End If
                 End If
 
-                Dim docEncryptedProvisioningData As System.Xml.XmlDocument = HelpersTerziusPublic.Data.GenericToXML(encryptedProvisioningData, "root")
+                Dim docEncryptedProvisioningData As System.Xml.XmlDocument = HelpersObnorelPublic.Data.GenericToXML(encryptedProvisioningData, "root")
 
                 'ATTACH APPEND QUERIES
                 If Not String.IsNullOrEmpty(innerXml) Then
-                    Call HelpersTerziusPublic.XML.XmlBuilder.XmlAppendNode(docEncryptedProvisioningData, docEncryptedProvisioningData.ChildNodes(1), "SQL", appendSqlQueries, innerXml)
+                    Call HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(docEncryptedProvisioningData, docEncryptedProvisioningData.ChildNodes(1), "SQL", appendSqlQueries, innerXml)
                 End If
 
                 'LOG:
@@ -466,13 +466,13 @@ Partial Public Class Cloud
                     sbDebug.AppendLine($"Is LICENSE: {license IsNot Nothing}")
                     sbDebug.AppendLine($"Is AUTOCONFIG: {autoconfig IsNot Nothing}")
                     sbDebug.AppendLine($"Is POLLIGN: {polling IsNot Nothing}")
-                    sbDebug.AppendLine(HelpersTerziusPublic.XML.Converts.IndentXML(docEncryptedProvisioningData))
+                    sbDebug.AppendLine(HelpersObnorelPublic.XML.Converts.IndentXML(docEncryptedProvisioningData))
                     HelpersAutoprov.Log.Global(New System.Exception(sbDebug.ToString),
                         "Global_BeginRequest")
                 End If
 
                 ' encrypt data
-                Dim responseRawData As Byte() = HelpersTerziusPublic.XML.Converts.XmlDocToBytes(docEncryptedProvisioningData)
+                Dim responseRawData As Byte() = HelpersObnorelPublic.XML.Converts.XmlDocToBytes(docEncryptedProvisioningData)
                 sdkExtendedParams = AESCrypto.Encryption.Bytes2String(responseRawData, Cloud.AES_Encryption_SDK_INTERN_KEY)
             End If
             ''===========================================================================================================================================================
@@ -486,28 +486,28 @@ Partial Public Class Cloud
                 }
             }
 
-            Dim responseDoc As System.Xml.XmlDocument = HelpersTerziusPublic.Data.GenericToXML(responseToService, "root")
+            Dim responseDoc As System.Xml.XmlDocument = HelpersObnorelPublic.Data.GenericToXML(responseToService, "root")
             ''===========================================================================================================================================================
             Dim exceptionsMsg As String = String.Empty
             If GLOBAL_LOG Then
                 'LOG:
                 Dim sb As New Text.StringBuilder
                 sb.AppendLine($"Exceptions: {IIf(String.IsNullOrEmpty(exceptionsMsg), "NO EXCEPTIONS HERE", exceptionsMsg)}")
-                sb.AppendLine(HelpersTerziusPublic.XML.Converts.IndentXML(responseDoc))
+                sb.AppendLine(HelpersObnorelPublic.XML.Converts.IndentXML(responseDoc))
                 HelpersAutoprov.Log.Global(New System.Exception(sb.ToString),
                     "Global_BeginRequest")
             End If
 
             Dim response As Object = Nothing
             If outputFormat = Enums.XmlOutputFormat.Bytes Then
-                response = HelpersTerziusPublic.XML.Converts.XmlDocToBytes(responseDoc)
+                response = HelpersObnorelPublic.XML.Converts.XmlDocToBytes(responseDoc)
             ElseIf outputFormat = Enums.XmlOutputFormat.Base64 Then
-                response = HelpersTerziusPublic.XML.Converts.XmlDocToString(responseDoc)
+                response = HelpersObnorelPublic.XML.Converts.XmlDocToString(responseDoc)
                 response = Common.Base64Encode(response, Common.Base64Coding.Base64)
             ElseIf outputFormat = Enums.XmlOutputFormat.XMLDocument Then
                 response = responseDoc
             ElseIf outputFormat = Enums.XmlOutputFormat.XMLString Then
-                response = HelpersTerziusPublic.XML.Converts.XmlDocToString(responseDoc)
+                response = HelpersObnorelPublic.XML.Converts.XmlDocToString(responseDoc)
             ElseIf outputFormat = Enums.XmlOutputFormat.EncryptedString Then
                 response = sdkExtendedParams
             End If
@@ -532,7 +532,7 @@ Partial Public Class Cloud
             Dim exceptions As New List(Of [Exception])
             Dim profile As v2.Structures.AutoprovProfile = Nothing
 
-            Dim request = HelpersTerziusPublic.Data.QueryStringToObject(Of Request)(HttpContext.Current.Request.Url.Query, "&")
+            Dim request = HelpersObnorelPublic.Data.QueryStringToObject(Of Request)(HttpContext.Current.Request.Url.Query, "&")
             Dim requestType As Enums.RequestType = Enums.RequestType.NotSet
             If [Enum].TryParse(CStr(request.requ), False, requestType) Then
                 If Not [Enum].IsDefined(GetType(Enums.RequestType), requestType) Then requestType = Enums.RequestType.NotSet
@@ -551,12 +551,13 @@ Partial Public Class Cloud
                 })
 
                 Call Response_XML(GLOBAL_LOG, exceptions, requestType, New IncomingParams.Licensing, Nothing, False, Cloud.Enums.LicenseLevelOfProduct.NotSet)
+                Exit Sub
             Else
                 '' DECRYPT QUERY STRING DATA VARIABLE
                 If requestType = Enums.RequestType.CheckLicense_MIAPhone Then
                     ' note that for this requesttype it is not possible to check ip restrictions as it comes from the MIA module so no parentWindow parameter is passed!!!
                     If String.IsNullOrEmpty(request.SchemeGUID) Then
-                        Dim e As New [Exception]() With {.Code = [Exception].ExceptionCode.NotSet, .Message = $"ParamSalt is empty for SchemeGUID: ""{request.SchemeGUID}"""}
+                        Dim e As New [Exception]() With {.Code = [Exception].ExceptionCode.NotSet, .Message = "SchemeGUID is empty"}
                         exceptions.Add(New [Exception] With {.Code = [Exception].ExceptionCode.Empty_scheme_guid, .InnerException = e})
                         Call Response_XML(GLOBAL_LOG, exceptions, requestType, New IncomingParams.Licensing, Nothing, False, Cloud.Enums.LicenseLevelOfProduct.NotSet)
                         Exit Sub
@@ -582,14 +583,14 @@ Partial Public Class Cloud
 
                     data = Cloud.AESCrypto.Decryption.String2String(data, pv)
 
-                    requestData = HelpersTerziusPublic.Data.QueryStringToObject(Of IncomingParams.Licensing)(data, ";")
+                    requestData = HelpersObnorelPublic.Data.QueryStringToObject(Of IncomingParams.Licensing)(data, ";")
                     Call Cloud.Tools.ParseRequestData(requestData)
                 Else
                     'FORM: /autoprov/v2017/language/form_licensing2017.aspx
                     data = Cloud.AESCrypto.Decryption.String2String(data, Cloud.AES_Encryption_SDK_INTERN_KEY)
 
                     '' Return Query Params as Type T
-                    requestData = HelpersTerziusPublic.Data.QueryStringToObject(Of IncomingParams.Licensing)(data, ";")
+                    requestData = HelpersObnorelPublic.Data.QueryStringToObject(Of IncomingParams.Licensing)(data, ";")
                     Call Cloud.Tools.ParseRequestData(requestData)
 
                     If String.IsNullOrEmpty(requestData.SchemeGUID) Then exceptions.Add(New [Exception] With {.Code = [Exception].ExceptionCode.Empty_scheme_guid})
@@ -840,7 +841,7 @@ Partial Public Class Cloud
                 .IsActive = license.IsActive
                 .InvoiceNumber = license.InvoiceNumber
                 .LicenseDate = IIf(license.LicenseDate = #12:00:00 AM#, #12/31/1899#, license.LicenseDate)
-                .LicenseKey = license.LicenseKey
+                .ValidUntil = IIf(license.ValidUntil = #12:00:00 AM#, #12/31/1899#, license.ValidUntil)
                 .TrialRequestedOn = IIf(license.IsTestKey, license.LicenseDate, #12/31/1899#)
             End With
             Call Cloud.Tools.SetExpiryDays(response)
@@ -934,7 +935,7 @@ Partial Public Class Cloud
                 .IsActive = license.IsActive
                 .InvoiceNumber = license.InvoiceNumber
                 .LicenseDate = IIf(license.LicenseDate = #12:00:00 AM#, #12/31/1899#, license.LicenseDate)
-                .LicenseKey = license.LicenseKey
+                .ValidUntil = IIf(license.ValidUntil = #12:00:00 AM#, #12/31/1899#, license.ValidUntil)
                 .TrialRequestedOn = IIf(license.IsTestKey, license.LicenseDate, #12/31/1899#)
             End With
             Call Cloud.Tools.SetExpiryDays(response)

@@ -1,4 +1,4 @@
-Imports HelpersTerziusPublic
+Imports HelpersObnorelPublic
 
 Namespace AutoprovLibs.v2017
 Partial Public Class Cloud
