@@ -5,6 +5,13 @@ Namespace HelpersAutoprov
 ''' </summary>
 Public Class Enums
 
+    ''' <summary>
+    ''' Common.IsMelvaRexSuperAdmin counts every value below Dealer as a super admin.
+    ''' </summary>
+    Public Enum AgentType
+        Dealer = 1
+    End Enum
+
     Public Class Sync
         ''' <summary>
         ''' Send requests end in 11 and receive requests in 21, with the hundreds digit naming the
@@ -29,6 +36,13 @@ Public Class Enums
 
         Public Enum SyncType As Integer
             PhoneLicenses = 151
+        End Enum
+
+        ''' <summary>
+        ''' Type of a Config.ServerSync entry; PhoneLicences has the value of SyncType.PhoneLicenses.
+        ''' </summary>
+        Public Enum ServerSyncType As Integer
+            PhoneLicences = 151
         End Enum
     End Class
 

@@ -248,7 +248,7 @@ Public Class Log
             Dim message = New Text.StringBuilder()
             message.AppendFormat("{0:yyyy-MM-dd HH:mm:ss}", Now)
             message.Append(Environment.NewLine)
-            message.Append(Common.ArrayToString(arrLogs, Environment.NewLine))
+            message.Append(HelpersObnorelPublic.Common.ArrayToString(arrLogs, Environment.NewLine))
             message.Append(Environment.NewLine)
             Using sw = New IO.StreamWriter(filePath, True)
                 sw.Write("")

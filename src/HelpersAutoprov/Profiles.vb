@@ -49,8 +49,8 @@ Public Class Profiles
                 Else
                     ' The reload replaces the application variable, so the next pass reads the
                     ' refreshed list.
-                    Dim tmpConfig As Config = AutoprovLibs.v2.Config.GetConfig(False, 0)
-                    Application.v2.SetApplicationGlobalVariable(tmpConfig, Config.Enums.InteractionType.ReloadProfiles, True)
+                    Dim tmpConfig As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(False, 0)
+                    Application.v2.SetApplicationGlobalVariable(tmpConfig, AutoprovLibs.v2.Structures.Config.Enums.InteractionType.ReloadProfiles, True)
                     bAlreadyReloadedConfig = True
                 End If
             End If
@@ -62,10 +62,10 @@ Public Class Profiles
     ''' Returns an empty list when no profiles are cached; unlike GetProfile, it never triggers a
     ''' reload.
     ''' </summary>
-    Public Shared Function GetSchemes() As List(Of DB.Scheme)
+    Public Shared Function GetSchemes() As List(Of AutoprovLibs.v2.Structures.DB.Scheme)
         Dim curApp As HttpApplicationState = HttpContext.Current.Application
         Dim profileList As List(Of AutoprovProfile) = curApp("AppVarName_Profiles")
-        Dim result As New List(Of DB.Scheme)
+        Dim result As New List(Of AutoprovLibs.v2.Structures.DB.Scheme)
 
         If profileList IsNot Nothing Then
             For Each profile As AutoprovProfile In profileList

@@ -54,6 +54,19 @@ End Class
 Public Class XmlParams
 
     ''' <summary>
+    ''' Values of the type attribute of xwcg_param in base_params.xml. Params.GetXmlParams reads
+    ''' the value attribute of the first five and the element text of Client_Controlled.
+    ''' </summary>
+    Public Enum PARAM_STATUS
+        Prio0_Vor_Release_in_XML_notwendig = 1
+        Prio2_Neue_Params_Neue_Features = 2
+        Prio3_Besonderheiten_bei_bestimmten_Kunden_Konfigurationen = 3
+        Prio4_Auto_Params_bei_unsauberer_Bestandsmigration = 4
+        Vorversions_Konvertierung = 5
+        Client_Controlled = 9
+    End Enum
+
+    ''' <summary>
     ''' Returns radio checkboxes options and default values, from XML params file.
     ''' </summary>
     Public Shared Function getRadios(ByRef err As String) As DataTable

@@ -1,5 +1,6 @@
 Imports HelpersAutoprov
 Imports HelpersObnorelPublic
+Imports Common = HelpersObnorelPublic.Common
 Imports System.ComponentModel
 Imports System.Xml.Serialization
 

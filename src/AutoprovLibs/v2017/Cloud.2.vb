@@ -660,7 +660,7 @@ Partial Public Class Cloud
                     response_license = CheckLicense(requestData, profile, forceShowLicensingWindow, licenseLevelOfProduct, exceptions)
 
                     ' Add/Update request in "Polling registry" db table
-                    AutoprovLibs.v2.Queries.Polling.AddPollRequest(requestData.MachineID, CInt(requestData.LCID), requestData.SchemeGUID, "", False)
+                    AutoprovLibs.v2017.Queries.addPollRequest(requestData.MachineID, CInt(requestData.LCID), requestData.SchemeGUID, "", False)
             End Select
 
             Call Response_XML(globalLog2, exceptions, requestType, requestData, response_license, forceShowLicensingWindow, licenseLevelOfProduct)

@@ -1,0 +1,268 @@
+' Stand-in for the schema part of HelpersObnorelPublic.SQL2 (the maker's outside helper library): CheckDBTable and the
+' CheckDB base classes of the three flavours, each with its own TableField and FieldType, written from their callers.
+' MySql column types are MariaDB's. The SQLite flavour and the OleDB/Access stand-in (a SQLite file, see SQL2.vb) use
+' SQLite's storage classes; dates are kept as text there (Mono.Data.Sqlite writes DateTime parameters as ISO-8601
+' text), so reading a row never has to parse a date default such as OleDbDate's.
+
+Namespace HelpersObnorelPublic
+
+    Partial Public Class SQL2
+
+        ''' <summary>
+        ''' Creates the table when it is missing; otherwise adds the columns that it lacks (MySql: AFTER the named
+        ''' column when that one exists). Columns that the list leaves out are never dropped, and existing columns
+        ''' are not changed.
+        ''' </summary>
+        Public Shared Sub CheckDBTable(tableName As String, fields As ArrayList)
+            Dim cols As List(Of TableFieldBase) = fields.Cast(Of TableFieldBase)().ToList()
+            Dim existing As DataTable = Nothing
+            Try
+                existing = FillTable("SELECT * FROM `" & tableName & "` WHERE 1=0")
+            Catch ex As System.Data.Common.DbException
+            End Try
+            If existing Is Nothing Then
+                Dim defs As List(Of String) = cols.Select(Function(f) f.Definition()).ToList()
+                Dim keys As List(Of String) = cols.Where(Function(f) f.IsPrimaryKey).Select(Function(f) "`" & f.Name & "`").ToList()
+                If keys.Count > 0 Then defs.Add("PRIMARY KEY (" & String.Join(", ", keys) & ")")
+                Execute("CREATE TABLE `" & tableName & "` (" & String.Join(", ", defs) & ")")
+                Return
+            End If
+            Dim have As List(Of String) = existing.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToList()
+            For Each f As TableFieldBase In cols
+                If have.Contains(f.Name, StringComparer.OrdinalIgnoreCase) Then Continue For
+                Dim sql As String = "ALTER TABLE `" & tableName & "` ADD COLUMN " & f.Definition()
+                If f.After > "" AndAlso have.Contains(f.After, StringComparer.OrdinalIgnoreCase) Then sql &= " AFTER `" & f.After & "`"
+                Execute(sql)
+                have.Add(f.Name)
+            Next
+        End Sub
+
+        ''' <summary>The column description that the three TableField classes share.</summary>
+        Public MustInherit Class TableFieldBase
+            Friend ReadOnly Name As String
+            Friend ReadOnly SqlType As String
+            Friend ReadOnly DefaultValue As String
+            Friend ReadOnly IsPrimaryKey As Boolean
+            Friend ReadOnly After As String
+            Friend ReadOnly OnUpdateTimestamp As Boolean
+
+            Friend Sub New(name As String, sqlType As String, defaultValue As String, isPrimaryKey As Boolean, Optional after As String = "", Optional onUpdateTimestamp As Boolean = False)
+                Me.Name = name
+                Me.SqlType = sqlType
+                Me.DefaultValue = defaultValue
+                Me.IsPrimaryKey = isPrimaryKey
+                Me.After = after
+                Me.OnUpdateTimestamp = onUpdateTimestamp
+            End Sub
+
+            Friend Function Definition() As String
+                Dim s As String = "`" & Name & "` " & SqlType
+                If SqlType = "TIMESTAMP" Then s &= " NOT NULL DEFAULT CURRENT_TIMESTAMP" & If(OnUpdateTimestamp, " ON UPDATE CURRENT_TIMESTAMP", "")
+                If DefaultValue > "" Then s &= " DEFAULT '" & DefaultValue.Replace("'", "''") & "'"
+                Return s
+            End Function
+        End Class
+
+        Public Class MySQL
+            Public Class CheckDB
+
+                ''' <summary>The callers use several spellings for one type; each spelling is a member.</summary>
+                Public Enum FieldType
+                    guid
+                    type_guid
+                    short_guid
+                    varchar32
+                    varchar64
+                    varchar128
+                    varchar255
+                    varchar
+                    varchar_byte
+                    text255
+                    [char]
+                    short_string
+                    medium_string
+                    long_string
+                    [string]
+                    text
+                    type_MediumText
+                    medium_text
+                    longtext
+                    long_text
+                    type_largetext
+                    type_text_large
+                    bool
+                    [boolean]
+                    type_bool
+                    short_datetime
+                    tinyint
+                    enum_byte
+                    smallint
+                    small_int
+                    type_smallint
+                    int
+                    [integer]
+                    type_int
+                    counter
+                    int_unsigned
+                    bigint
+                    type_long
+                    type_fileSize
+                    bigint_unsigned
+                    type_single
+                    [double]
+                    [decimal]
+                    datetime
+                    type_datetime
+                    datetime_minutes
+                    DateTimeSmall
+                    DateTimeDate
+                    timestamp
+                    type_timestamp
+                    type_blob
+                    longblob
+                    longbinary
+                End Enum
+
+                ''' <summary>
+                ''' afterField: the column the new column follows. bOnUpdateTimestamp: a TIMESTAMP column also takes the
+                ''' time of each update. oDefault: the column default ("" = none). bReserved/strReserved: always False
+                ''' and "" in the callers, kept for the call shape.
+                ''' </summary>
+                Public Class TableField
+                    Inherits TableFieldBase
+                    Public Sub New(name As String, type As FieldType, Optional afterField As String = "", Optional bOnUpdateTimestamp As Boolean = False,
+                                   Optional oDefault As Object = "", Optional bPrimaryKey As Boolean = False, Optional bReserved As Boolean = False, Optional strReserved As String = "")
+                        MyBase.New(name, SqlType(type, bPrimaryKey), Convert.ToString(oDefault), bPrimaryKey, afterField, bOnUpdateTimestamp)
+                    End Sub
+
+                    Private Shared Function SqlType(type As FieldType, key As Boolean) As String
+                        Select Case type
+                            Case FieldType.guid, FieldType.type_guid : Return "VARCHAR(64)"
+                            Case FieldType.short_guid, FieldType.varchar32 : Return "VARCHAR(32)"
+                            Case FieldType.varchar64, FieldType.short_string, FieldType.char : Return "VARCHAR(64)"
+                            Case FieldType.varchar128, FieldType.medium_string : Return "VARCHAR(128)"
+                            Case FieldType.varchar255, FieldType.varchar, FieldType.varchar_byte, FieldType.text255, FieldType.long_string, FieldType.string : Return "VARCHAR(255)"
+                            ' A TEXT column can't be a key in MariaDB (LICID of ninja_poll_requests is one).
+                            Case FieldType.text : Return If(key, "VARCHAR(255)", "TEXT")
+                            Case FieldType.type_MediumText, FieldType.medium_text : Return "MEDIUMTEXT"
+                            Case FieldType.longtext, FieldType.long_text, FieldType.type_largetext, FieldType.type_text_large : Return "LONGTEXT"
+                            ' Every short_datetime column of the callers holds a 1/0 flag (Initiated, IsActive...).
+                            Case FieldType.bool, FieldType.boolean, FieldType.type_bool, FieldType.short_datetime : Return "TINYINT(1)"
+                            Case FieldType.tinyint, FieldType.enum_byte : Return "TINYINT"
+                            Case FieldType.smallint, FieldType.small_int, FieldType.type_smallint : Return "SMALLINT"
+                            Case FieldType.int, FieldType.integer, FieldType.type_int, FieldType.counter : Return "INT"
+                            Case FieldType.int_unsigned : Return "INT UNSIGNED"
+                            Case FieldType.bigint, FieldType.type_long, FieldType.type_fileSize : Return "BIGINT"
+                            Case FieldType.bigint_unsigned : Return "BIGINT UNSIGNED"
+                            Case FieldType.type_single : Return "FLOAT"
+                            Case FieldType.double : Return "DOUBLE"
+                            Case FieldType.decimal : Return "DECIMAL(18,4)"
+                            Case FieldType.datetime, FieldType.type_datetime, FieldType.datetime_minutes, FieldType.DateTimeSmall : Return "DATETIME"
+                            Case FieldType.DateTimeDate : Return "DATE"
+                            Case FieldType.timestamp, FieldType.type_timestamp : Return "TIMESTAMP"
+                        End Select
+                        Return "LONGBLOB" ' type_blob, longblob, longbinary
+                    End Function
+                End Class
+
+                ''' <summary>The columns of the table's primary key, in key order.</summary>
+                Public Shared Function GetPrimaryKeys(tableName As String) As List(Of String)
+                    Dim dt As DataTable = FillTable("SHOW KEYS FROM `" & tableName & "` WHERE Key_name='PRIMARY'")
+                    Return dt.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Column_name"))).ToList()
+                End Function
+
+                ''' <summary>Makes keys the table's primary key, replacing the one it has.</summary>
+                Public Shared Sub AddPrimaryKeys(tableName As String, keys As List(Of String))
+                    Dim drop As String = If(GetPrimaryKeys(tableName).Count > 0, "DROP PRIMARY KEY, ", "")
+                    Execute("ALTER TABLE `" & tableName & "` " & drop & "ADD PRIMARY KEY (`" & String.Join("`, `", keys) & "`)")
+                End Sub
+            End Class
+        End Class
+
+        Public Class OleDB
+            Public Class CheckDB
+
+                ''' <summary>The callers use several spellings for one type; each spelling is a member.</summary>
+                Public Enum FieldType
+                    guid
+                    [string]
+                    text
+                    ftGUID
+                    ftGUIDnull
+                    ftVarchar
+                    ftText
+                    ftChar8
+                    Text255
+                    MemoText
+                    memo
+                    [boolean]
+                    int
+                    ftBoolean
+                    ftInteger
+                    ftBigInt
+                    IntegerLong
+                    integerByte
+                    bit
+                    ftDouble
+                    timestamp
+                    ftDate
+                    shortDate
+                    longbinary
+                    ftImage
+                End Enum
+
+                ''' <summary>defaultValue: the column default as text ("" = none).</summary>
+                Public Class TableField
+                    Inherits TableFieldBase
+                    Public Sub New(name As String, type As FieldType, defaultValue As String, bPrimaryKey As Boolean)
+                        MyBase.New(name, SqlType(type), defaultValue, bPrimaryKey)
+                    End Sub
+
+                    Private Shared Function SqlType(type As FieldType) As String
+                        Select Case type
+                            Case FieldType.boolean, FieldType.int, FieldType.ftBoolean, FieldType.ftInteger, FieldType.ftBigInt, FieldType.IntegerLong, FieldType.integerByte, FieldType.bit : Return "INTEGER"
+                            Case FieldType.ftDouble : Return "REAL"
+                            Case FieldType.longbinary, FieldType.ftImage : Return "BLOB"
+                        End Select
+                        Return "TEXT" ' the text types and the dates
+                    End Function
+                End Class
+            End Class
+        End Class
+
+        Public Class SQLite
+            Public Class CheckDB
+
+                ''' <summary>The callers use several spellings for one type; each spelling is a member.</summary>
+                Public Enum FieldType
+                    [String]
+                    MemoText
+                    text
+                    [Integer]
+                    logical
+                    [Date]
+                    Blob
+                    binary
+                End Enum
+
+                ''' <summary>defaultValue: the column default as text ("" = none). bReserved: always False in the callers, kept for the call shape.</summary>
+                Public Class TableField
+                    Inherits TableFieldBase
+                    Public Sub New(name As String, type As FieldType, defaultValue As String, bPrimaryKey As Boolean, bReserved As Boolean)
+                        MyBase.New(name, SqlType(type), defaultValue, bPrimaryKey)
+                    End Sub
+
+                    Private Shared Function SqlType(type As FieldType) As String
+                        Select Case type
+                            Case FieldType.Integer, FieldType.logical : Return "INTEGER"
+                            Case FieldType.Blob, FieldType.binary : Return "BLOB"
+                        End Select
+                        Return "TEXT" ' the text types and the dates
+                    End Function
+                End Class
+            End Class
+        End Class
+
+    End Class
+
+End Namespace
