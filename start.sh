@@ -56,9 +56,8 @@ build() { dotnet build "$ROOT/src/App.vbproj" -nologo -v q; }
 lay_data() {
   mkdir -p "$DATA_DIR/$APPDATA"
   cp "$ROOT/web/App_Data/base_params.xml" "$DATA_DIR/$APPDATA/base_params.xml"
-  for f in "$ROOT/web/App_Data/$ROLE"/*; do
-    sed -e "s/@DB@/$DB_NAME/g" -e "s/@PORT@/$PORT/g" "$f" > "$DATA_DIR/${APPDATA}$(basename "$f")"
-  done
+  sed "s#<DbName>.*</DbName>#<DbName>$DB_NAME</DbName>#" "$ROOT/web/App_Data/config.$ROLE.xml" > "$DATA_DIR/${APPDATA}config.xml"
+  cp "$ROOT/web/App_Data/server_license.$ROLE.xml" "$DATA_DIR/${APPDATA}server_license.xml"
 }
 
 start_site() {

@@ -126,6 +126,11 @@ Namespace HelpersObnorelPublic
             Return FillTable(sql.ToString())
         End Function
 
+        ''' <summary>The text with its values as the parameters @p0, @p1... in order (new SQL of AutoprovLibs.v1.KeysLicense).</summary>
+        Public Shared Function GetDataTable(sql As String, values As IList) As DataTable
+            Return FillTable(sql, values)
+        End Function
+
         ''' <summary>One table per statement of the batch, named in order by tableNames.</summary>
         Public Shared Function GetDataSet(sql As String, tableNames As String()) As DataSet
             Dim ds As DataSet = Fill(sql)

@@ -1,6 +1,7 @@
 Imports System.Text
 Imports System.Web
 Imports System.Reflection
+Imports Security = System.Security
 Imports HelpersObnorelPublic
 Imports AutoprovLibs.Sandbox.MiaProvisioing
 Imports AutoprovLibs.Sandbox.MiaProvisioing.Structures
