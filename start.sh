@@ -45,7 +45,7 @@ start_smtp() {
   grep -q 'mail.mailhost.example' /etc/hosts || echo '127.0.0.1 mail.mailhost.example' >> /etc/hosts
   if ! (exec 3<>/dev/tcp/127.0.0.1/25) 2>/dev/null; then
     mkdir -p "$ROOT/data/mail"
-    (cd "$ROOT/data/mail" && nohup /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox "$ROOT/data/mail/Maildir" >/dev/null 2>&1 &)
+    /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox "$ROOT/data/mail/Maildir" >/dev/null 2>&1 < /dev/null &
     for _ in $(seq 20); do (exec 3<>/dev/tcp/127.0.0.1/25) 2>/dev/null && break; sleep 0.5; done
   fi
 }
@@ -81,11 +81,12 @@ http {
   }
 }
 EOF
-  (cd "$DATA_DIR" && nohup fastcgi-mono-server4 /socket=tcp:127.0.0.1:$FCGI_PORT /applications=$VPATH:$ROOT/web \
-      > "$DATA_DIR/fastcgi.log" 2>&1 & echo $! > "$DATA_DIR/fastcgi.pid")
+  (cd "$DATA_DIR" && exec fastcgi-mono-server4 /socket=tcp:127.0.0.1:$FCGI_PORT /applications=$VPATH:$ROOT/web) \
+      > "$DATA_DIR/fastcgi.log" 2>&1 < /dev/null &
+  echo $! > "$DATA_DIR/fastcgi.pid"
   nginx -c "$DATA_DIR/nginx.conf"
   for _ in $(seq 120); do
-    curl -s -o /dev/null "http://127.0.0.1:$PORT$VPATH/services.aspx" && break; sleep 1
+    [ "$(curl -s -m 60 -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT$VPATH/services.aspx")" = 404 ] && break; sleep 1
   done
   echo "$ROLE serves http://127.0.0.1:$PORT$VPATH/ (data in $DATA_DIR)"
 }
