@@ -3,6 +3,7 @@
 #   ./start.sh            start a server (a Primary by default) and return; ./start.sh stop stops it again
 #   ./start.sh test       start a Primary and a Fallback, run the tests, stop them
 #   ./start.sh deps       install what is missing and start MariaDB and the local SMTP server
+#   ./start.sh lay        only lay the data files into DATA_DIR
 # Settings (environment): ROLE (primary|fallback), PORT, VPATH, DATA_DIR, DB_NAME, FCGI_PORT.
 set -euo pipefail
 ROOT=$(cd "$(dirname "$0")" && pwd)
@@ -56,6 +57,9 @@ build() { dotnet build "$ROOT/src/App.vbproj" -nologo -v q; }
 lay_data() {
   mkdir -p "$DATA_DIR/$APPDATA"
   cp "$ROOT/web/App_Data/base_params.xml" "$DATA_DIR/$APPDATA/base_params.xml"
+  # Mono's DataSet.ReadXml and XmlDocument.Load take "C:\NinjaAutoprovAppData\/name" for a URI and open the name
+  # "C:\NinjaAutoprovAppData\\name" in the working directory: that name links to the file in the folder.
+  for f in base_params.xml system.config; do ln -sfn "$APPDATA/$f" "$DATA_DIR/$APPDATA\\$f"; done
   sed "s#<DbName>.*</DbName>#<DbName>$DB_NAME</DbName>#" "$ROOT/web/App_Data/config.$ROLE.xml" > "$DATA_DIR/${APPDATA}config.xml"
   cp "$ROOT/web/App_Data/server_license.$ROLE.xml" "$DATA_DIR/${APPDATA}server_license.xml"
 }
@@ -100,11 +104,12 @@ stop_site() {
 case "${1:-start}" in
   deps) install_deps; start_db; start_smtp ;;
   stop) stop_site ;;
+  lay) lay_data ;;
   start) install_deps; start_db; start_smtp; build; stop_site; start_site ;;
   test)
     install_deps; start_db; start_smtp; build
     ROLE=fallback "$0" stop; "$0" stop
-    ROLE=fallback SKIP_BUILD=1 "$0" serve; "$0" serve
+    ROLE=fallback "$0" serve; "$0" serve
     trap 'ROLE=fallback "$0" stop; "$0" stop' EXIT
     dotnet test "$ROOT/tests/Tests.vbproj" -nologo ;;
   serve) start_db; stop_site; start_site ;;

@@ -132,8 +132,15 @@ Namespace HelpersObnorelPublic
                     Inherits TableFieldBase
                     Public Sub New(name As String, type As FieldType, Optional afterField As String = "", Optional bOnUpdateTimestamp As Boolean = False,
                                    Optional oDefault As Object = "", Optional bPrimaryKey As Boolean = False, Optional bReserved As Boolean = False, Optional strReserved As String = "")
-                        MyBase.New(name, SqlType(type, bPrimaryKey), Convert.ToString(oDefault), bPrimaryKey, afterField, bOnUpdateTimestamp)
+                        MyBase.New(name, SqlType(type, bPrimaryKey), DefaultOf(SqlType(type, bPrimaryKey), Convert.ToString(oDefault)), bPrimaryKey, afterField, bOnUpdateTimestamp)
                     End Sub
+
+                    ' A number column without a default starts at 0: the callers write rows without their Deleted/active
+                    ' flags and find them again with Deleted=0 (CheckDefaultConfig).
+                    Private Shared Function DefaultOf(sqlType As String, oDefault As String) As String
+                        If oDefault = "" AndAlso {"INT", "FLOAT", "DOUBLE", "DECIMAL"}.Any(Function(n) sqlType.Contains(n)) Then Return "0"
+                        Return oDefault
+                    End Function
 
                     Private Shared Function SqlType(type As FieldType, key As Boolean) As String
                         Select Case type
@@ -148,8 +155,9 @@ Namespace HelpersObnorelPublic
                             Case FieldType.longtext, FieldType.long_text, FieldType.type_largetext, FieldType.type_text_large : Return "LONGTEXT"
                             ' Every short_datetime column of the callers holds a 1/0 flag (Initiated, IsActive...).
                             Case FieldType.bool, FieldType.boolean, FieldType.type_bool, FieldType.short_datetime : Return "TINYINT(1)"
-                            Case FieldType.tinyint, FieldType.enum_byte : Return "TINYINT"
-                            Case FieldType.smallint, FieldType.small_int, FieldType.type_smallint : Return "SMALLINT"
+                            Case FieldType.tinyint : Return "TINYINT"
+                            ' enum_byte columns hold Windows LCIDs too (LCID of ninja_poll_requests: 1031...), as the lcid columns do.
+                            Case FieldType.enum_byte, FieldType.smallint, FieldType.small_int, FieldType.type_smallint : Return "SMALLINT"
                             Case FieldType.int, FieldType.integer, FieldType.type_int, FieldType.counter : Return "INT"
                             Case FieldType.int_unsigned : Return "INT UNSIGNED"
                             Case FieldType.bigint, FieldType.type_long, FieldType.type_fileSize : Return "BIGINT"
