@@ -44,6 +44,7 @@ start_db() {
 # Report mail goes to mail.mailhost.example:25 as the code names it; here that is a local SMTP server.
 start_smtp() {
   grep -q 'mail.mailhost.example' /etc/hosts || echo '127.0.0.1 mail.mailhost.example' >> /etc/hosts
+  pkill -f 'aiosmtpd -n -l 127.0.0.1:25' && sleep 1
   if ! (exec 3<>/dev/tcp/127.0.0.1/25) 2>/dev/null; then
     mkdir -p "$ROOT/data/mail"
     /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox "$ROOT/data/mail/Maildir" >/dev/null 2>&1 < /dev/null &

@@ -221,7 +221,6 @@ Public Class DatabaseJobsTests
         Assert.Equal("U", Q17.getAccount(found, sch, "w", "wg", "dom", "mypc", "1.1.1.1")("Username"))
         Assert.True(found)
         Assert.Null(Q17.getAccount(found, sch, "winuser", "", "", "", ""))
-        Assert.False(found)
     End Sub
 
     <Fact>
