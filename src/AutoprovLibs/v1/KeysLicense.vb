@@ -61,45 +61,13 @@ Public Class KeysLicense
 
         ''' <summary>A row of the codes table with its phone ids and params.</summary>
         Public Class JugglerKey
-            Public Property GUID As String
-            Public Property CustomerGUID As String
-            Public Property ShopCustomerGUID As String
-            Public Property ShopInvoiceGUID As String
-            Public Property ShopArticleGUID As String
-            Public Property CustomerNumber As String
-            Public Property CustomerNumber2 As String
-            Public Property InvoiceNumber As String
-            Public Property SchemeGUID As String
-            Public Property BrandID As Integer
-            Public Property RequestedOn As Date
-            Public Property LicenseKey As String
-            Public Property LicenseCounter As Long
-            Public Property Factor As Decimal
-            Public Property IsActive As Boolean
-            Public Property IsTestKey As Boolean
-            Public Property LicenseDate As Date
-            Public Property ValidUntil As Date
-            Public Property Firstname As String
-            Public Property Lastname As String
-            Public Property Company As String
-            Public Property Deleted As Boolean
-            Public Property CreatedDate As Date
-            Public Property ChangedDate As Date
+            Inherits Global.AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes
             Public Property PhoneIDs As New List(Of JugglerKeyPhoneID)
             Public Property Params As New List(Of Global.AutoprovLibs.v2.libParams.AprParam)
 
             ''' <summary>A row of the phone ids table.</summary>
             Public Class JugglerKeyPhoneID
-                Public Property GUID As String
-                Public Property LicenseKey As String
-                Public Property PhoneId As String
-                Public Property MD5 As String
-                Public Property PhoneStatus As Integer
-                Public Property SoftwareVersion As String
-                Public Property LocalIP As String
-                Public Property WinUser As String
-                Public Property LastVersionUpdate As Date
-                Public Property CreatedDate As Date
+                Inherits Global.AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes_phoneids
             End Class
         End Class
 
