@@ -98,8 +98,12 @@ EOF
 
 stop_site() {
   [ -f "$DATA_DIR/nginx.pid" ] && nginx -c "$DATA_DIR/nginx.conf" -s stop 2>/dev/null || true
-  [ -f "$DATA_DIR/fastcgi.pid" ] && kill "$(cat "$DATA_DIR/fastcgi.pid")" 2>/dev/null || true
-  rm -f "$DATA_DIR/fastcgi.pid"
+  if [ -f "$DATA_DIR/fastcgi.pid" ]; then
+    local pid; pid=$(cat "$DATA_DIR/fastcgi.pid")
+    kill "$pid" 2>/dev/null || true
+    for _ in $(seq 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.2; done
+    rm -f "$DATA_DIR/fastcgi.pid"
+  fi
 }
 
 case "${1:-start}" in
