@@ -409,7 +409,7 @@ Partial Public Class Queries
             phoneIDsUpdates.ForEach(Sub(x)
 
                                         sbSQL.AppendFormat("UPDATE {0} SET", dbTables.LicenseCodesPhoneIDs)
-                                        sbSQL.AppendFormat(" GUID = '{0}'", EscapeSql(x.NewGUID))
+                                        sbSQL.AppendFormat(" GUID = '{0}'", EscapeSql(x.NewPhoneIdGUID))
                                         sbSQL.AppendFormat("    WHERE GUID = '{0}';", EscapeSql(x.GUID))
 
                                     End Sub)

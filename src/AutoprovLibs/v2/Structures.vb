@@ -154,14 +154,6 @@ Public Class DB
         Public Property OldPhoneIdGUID As String
         Public Property NewPhoneIdGUID As String
         Public Property RoboTimeStamp As Date
-        ''' <summary>
-        ''' The name Queries.Sync.UpdatePhoneIDs reads; the column is NewPhoneIdGUID.
-        ''' </summary>
-        Public ReadOnly Property NewGUID As String
-            Get
-                Return NewPhoneIdGUID
-            End Get
-        End Property
     End Class
 
     ''' <summary>ninja_keys_request_license; the order is the table's column order.</summary>
