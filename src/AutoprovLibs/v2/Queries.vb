@@ -13,12 +13,9 @@ Public Class Queries
         ''' </summary>
         Public Shared Function GetParams(schemeGUID As String, groupGUID As String, paramsType As HelpersAutoprov.AutoprovConsts.ParamsTypes, messageType As HelpersAutoprov.AutoprovConsts.MessageTypes) As String
             Dim table As String = HelpersAutoprov.DB.GetTableName(HelpersAutoprov.AutoprovConsts.dbTables.ninja_params)
-            ' The SQL holds only the two enum numbers; the scheme is matched here, not in the SQL.
-            Dim where As String = String.Format("paramsType={0} AND messageType={1} AND active=1 AND Deleted=0", CInt(paramsType), CInt(messageType))
-            Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(table, "SchemeGUID, params", , , where)
-            For Each dr As DataRow In dt.Rows
-                If Convert.ToString(dr("SchemeGUID")) = schemeGUID Then Return Convert.ToString(dr("params"))
-            Next
+            Dim dt As DataTable = SQL2.GetDataTable(String.Format("SELECT params FROM `{0}` WHERE SchemeGUID=@p0 AND paramsType=@p1 AND messageType=@p2 AND active=1 AND Deleted=0", table),
+                                                    {schemeGUID, CInt(paramsType), CInt(messageType)})
+            If dt.Rows.Count > 0 Then Return Convert.ToString(dt.Rows(0)("params"))
             Return ""
         End Function
 
