@@ -68,6 +68,7 @@ Public Class DatabaseJobsTests
                     Assert.Equal(1, SELECT_COUNT_FROM_TABLE("ninja_account_credentials", ""))
                     Assert.Equal(1, SELECT_COUNT_FROM_TABLE("ninja_configuration", ""))
                     Assert.Equal(1, SELECT_COUNT_FROM_TABLE("ninja_agents", "IsSuperAdmin=1 AND LoginName='1'"))
+                    Assert.False(SELECT_FROM_TABLE("ninja_logs", "1=0", "").Columns.Contains("reqID"))   ' dropped, and not made again
                 End Sub)
         Finally
             ExecuteCommand("DROP DATABASE " & dbName)
@@ -89,6 +90,8 @@ Public Class DatabaseJobsTests
                         Assert.Equal(0, SELECT_COUNT_FROM_TABLE("ninja_poll_requests", ""))
                         Assert.Equal(1, SELECT_COUNT_FROM_TABLE("ninja_configuration", "Deleted=0"))
                         Assert.Equal(1, SELECT_COUNT_FROM_TABLE("ninja_agents", "IsSuperAdmin=1"))
+                        Row("ninja_files", "SchemeGUID", "s", "FileName", "a.xml", "FileSize", 1234)
+                        Assert.Equal(GetType(Long), SELECT_FROM_TABLE("ninja_files", "", "").Columns("FileSize").DataType)
                     End Sub)
             Finally
                 IO.File.Delete(file)
@@ -133,6 +136,7 @@ Public Class DatabaseJobsTests
         Dim offAcc = Row("ninja_accounts", "SchemeGUID", sch, "GroupGUID", offGrp, "active", 1, "Deleted", 0)
         Dim liveReload = Row("ninja_poll_reload", "SchemeGUID", sch, "PollActionID", "r", "PollDateLimit", Now.AddHours(1))
         Dim oldReload = Row("ninja_poll_reload", "SchemeGUID", sch, "PollActionID", "r", "PollDateLimit", Now.AddHours(-1))
+        Dim offReload = Row("ninja_poll_reload", "SchemeGUID", Row("ninja_schemes", "active", 0, "Deleted", 0), "PollActionID", "r", "PollDateLimit", Now.AddHours(1))
 
         ' Poll data with fewer than 6 tables is rebuilt without being asked; other cached values are kept.
         app("AppVarName_PollData") = New DataSet
@@ -147,9 +151,21 @@ Public Class DatabaseJobsTests
         Assert.Empty(ds.Tables("PollAccounts").Select("GUID='" & offAcc & "'"))
         Assert.Single(ds.Tables("PollReloads").Select("GUID='" & liveReload & "'"))
         Assert.Empty(ds.Tables("PollReloads").Select("GUID='" & oldReload & "'"))
+        Assert.Empty(ds.Tables("PollReloads").Select("GUID='" & offReload & "'"))
         ' Salts come from brand schemes only; an unknown scheme has no profile even after the reload.
         Assert.DoesNotContain(Queries.GlobalQueries.GetBrandsParamSalts(), Function(x) x.SchemeGUID = sch)
         Assert.Null(Profiles.GetProfile(NewId()))
+
+        ' A reload asked for in the config that fails (no database) is tried again at the next check.
+        Dim cfg As New AutoprovLibs.v2.Structures.Config
+        cfg.Interactions.Add(New AutoprovLibs.v2.Structures.Config.Interaction With {.Type = AutoprovLibs.v2.Structures.Config.Enums.InteractionType.ReloadPollData, .TimeStamp = Now})
+        Dim saved = app("AppDbConnections")
+        app("AppDbConnections") = New List(Of DB_Connection) From {New DB_Connection With {.Name = "none", .DbType = dbTypes.MySql, .ConnectionString = "Server=127.0.0.1;Database=no_such_db;User ID=autoprov;Password=autoprov"}}
+        Application.v2.SetApplicationGlobalVariable(cfg, cfg.Interactions(0).Type, False)
+        Assert.Same(ds, app("AppVarName_PollData"))
+        app("AppDbConnections") = saved
+        Application.v2.SetApplicationGlobalVariable(cfg, cfg.Interactions(0).Type, False)
+        Assert.NotSame(ds, app("AppVarName_PollData"))
 
         ' The connection list is kept unless a reset is asked for, which rebuilds it from the config.
         app("AppDbConnections") = New List(Of DB_Connection)

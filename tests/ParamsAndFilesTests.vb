@@ -52,11 +52,11 @@ Public Class ParamsAndFilesTests
         UseSite()
         Dim scheme = Common.NewGUID(), grp = Common.NewGUID()
         AddParams(scheme, AutoprovConsts.ParamsTypes.EditorCustomParams, "\Settings\Language=de" & NL & ";\Comment=1" & NL & "\skiplist=\Settings\Language=always::\Audio\EchoCancellation=never" & NL & "\OnlyEditor=e")
-        AddParams(scheme, AutoprovConsts.ParamsTypes.Params, "\Settings\Language=fr" & NL & "\Settings\Transport=tls" & NL & "\System\MaxProxies=2")
+        AddParams(scheme, AutoprovConsts.ParamsTypes.Params, "\Settings\Language=fr" & NL & "\Settings\Transport=tls" & NL & "\System\MaxProxies=2" & NL & "\Accounts\Account_1\Username=bob")
         SaveRow("ninja_groups", New List(Of FieldValue) From {New FieldValue("SchemeGUID", scheme), New FieldValue("active", 1), New FieldValue("Deleted", 0), New FieldValue("params", "\Settings\Transport=tcp")}, "GUID", grp, True)
 
         Dim lp = libParams.GetParams(scheme, grp)
-        Assert.Equal("\Audio\EchoCancellation=NEVER::\Settings\Language=ALWAYS|\OnlyEditor=e|\Settings\Language=fr|\Settings\Transport=tcp|\System\MaxProxies=2", lp.ToString)
+        Assert.Equal("\Audio\EchoCancellation=NEVER::\Settings\Language=ALWAYS|\Accounts\Account_1\Username=bob|\OnlyEditor=e|\Settings\Language=fr|\Settings\Transport=tcp|\System\MaxProxies=2", lp.ToString)
         Assert.Equal("tls", libParams.GetParams(scheme).GetParamValue("\Settings\Transport"))
         ' \System\MaxProxies=2: the account template of base_params.xml becomes two numbered groups.
         Assert.Equal({"General", "Codecs", "SDKSettings", "AccountManagment_0", "AccountManagment_1"}, lp.BaseParams.Params.Groups.Select(Function(x) x.GroupId))
@@ -69,6 +69,9 @@ Public Class ParamsAndFilesTests
         Assert.Equal("Welcome", lp.GetParamValue("\Settings\WelcomeText"))
         Assert.Equal(Enums.SkipListValue.ALWAYS, lp.AprSkipList.Find(Function(x) x.Name = "\Settings\WelcomeText").ValueType)
         Assert.Null(lp.AprSkipList.Find(Function(x) x.Name = "\Settings\Language"))
+        ' An account group's params go by their numbered names.
+        Assert.Equal("bob", lp.GetParamValue("\Accounts\Account_1\Username"))
+        Assert.Null(lp.AprParams.Find(Function(x) x.Name = "\Accounts\Account\Username"))
     End Sub
 
     <Fact>
@@ -109,6 +112,7 @@ Public Class ParamsAndFilesTests
         Assert.Equal("H264", XmlParams2.getVideoCodecs().Rows(0)("name"))
         Assert.Equal({"Transport=tcp", "Transport=tls", "Transport=udp"}, XmlParams2.getLists().Rows.Cast(Of DataRow).Select(Function(r) r("xwcg_list_Id") & "=" & r("value")).OrderBy(Function(x) x))
         Assert.Equal("udp", XmlParams2.getParamValue("\settings\transport"))
+        Assert.Equal("", XmlParams2.getParamValue("\Settings\Lang"))   ' not \Settings\Language's value
         ' The catalogue of Params: the value params of the enabled groups and a text area's text.
         Dim catalogue = Params.GetXmlParams().Cast(Of Params.STRUCT_PARAM).ToList
         Assert.Equal(15, catalogue.Count)
@@ -136,6 +140,7 @@ Public Class ParamsAndFilesTests
                 MakeTemplate(templates, "Autoprov_71.exe", "7.1.0.0")
                 MakeTemplate(templates, "Autoprov_69.exe", "6.9.0.0")
                 MakeTemplate(templates, "MyPhone_65.exe", "6.5.4.0")
+                File.WriteAllText(Path.Combine(templates, "Autoprov_00.exe"), "a setup without a version resource")
                 Using zip As New ZipArchive(New MemoryStream(SoftwareNEW.GenerateAPR(License, PackageType.SetupAndApr, 0, False, sch, "", "", "", False)))
                     Assert.Equal({"Autoprov_71.exe", "key.apr"}, zip.Entries.Select(Function(x) x.Name))
                     Assert.StartsWith("\Settings\Language=fr", New StreamReader(zip.GetEntry("key.apr").Open()).ReadToEnd)
@@ -185,7 +190,7 @@ Public Class ParamsAndFilesTests
         Next
         For Each c In {({"Zeta", "-1", "a" & NL & "b"}), ({"Alpha", "2", ""})}
             Dim f As New List(Of FieldValue) From {New FieldValue("SchemeGUID", scheme), New FieldValue("GroupGUID", custom), New FieldValue("ExternGUID", c(0)), New FieldValue("Lastname", c(0)),
-                New FieldValue("AccountSlot", c(1)), New FieldValue("Remark", c(2)), New FieldValue("Persistent", 1), New FieldValue("ReadOnly", 0), New FieldValue("IsPresenceRelevant", 1), New FieldValue("Zip", 0), New FieldValue("SDI", 0)}
+                New FieldValue("AccountSlot", c(1)), New FieldValue("Remark", c(2)), New FieldValue("Persistent", 1), New FieldValue("ReadOnly", 0), New FieldValue("IsPresenceRelevant", 1), New FieldValue("Zip", "01234"), New FieldValue("SDI", 0)}
             For Each col In "Firstname Company Position Email WebSite Street City Country Phone1 Phone2 Phone3 Phone4 Entity".Split(" "c)
                 f.Add(New FieldValue(col, ""))
             Next
@@ -206,5 +211,6 @@ Public Class ParamsAndFilesTests
         ' Contacts by last name; a negative account slot is -99; line breaks in the remark are "\n".
         Dim items = groups(1).SelectNodes("ContactItem").Cast(Of XmlElement).ToList
         Assert.Equal({"Alpha|2|", "Zeta|-99|a\nb"}, items.Select(Function(x) x.GetAttribute("LastName") & "|" & x.SelectSingleNode("BuddyInfo/@AccountSlot").Value & "|" & x.GetAttribute("Remark")))
+        Assert.Equal("01234", items(0).GetAttribute("Zip"))
     End Sub
 End Class

@@ -84,6 +84,32 @@ Public Class ServicesAndSyncTests
         Return String.Join(",", response.Errors.Select(Function(e) e.Type.ToString))
     End Function
 
+    ''' <summary>How many requests send(url) makes to a server on this machine that answers each with an empty body.</summary>
+    Private Shared Function RequestsMade(send As Action(Of String)) As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim url = "http://127.0.0.1:" & CType(probe.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        probe.Stop()
+        Dim count = 0
+        Using listener As New Net.HttpListener()
+            listener.Prefixes.Add(url)
+            listener.Start()
+            Threading.Tasks.Task.Run(Sub()
+                                         Try
+                                             Do
+                                                 Dim ctx = listener.GetContext()
+                                                 Threading.Interlocked.Increment(count)
+                                                 ctx.Response.Close()
+                                             Loop
+                                         Catch ex As Exception ' the listener stopped
+                                         End Try
+                                     End Sub)
+            send(url)
+            listener.Stop()
+        End Using
+        Return count
+    End Function
+
     <Fact>
     Public Sub ReloadProfiles_TheNextAnswerShowsASchemeChangedInTheDatabase()
         Dim scheme As String = NewScheme()
@@ -183,6 +209,21 @@ Public Class ServicesAndSyncTests
             End If
             Assert.Equal(0, KeyCount("autoprov", key))
             Assert.Equal(0, KeyCount("autoprov_fallback", key))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SendsToThePartner_GoOutOnce_AndAPartnerOutOfReachIsAnError()
+        UseSite()
+        Dim p As String = PrimaryLic.serverGUID, f As String = FallbackLic.serverGUID, salt As String = PrimaryLic.saltKey
+        Assert.Equal(1, RequestsMade(Sub(url) HelpersAutoprov.dbSync.PhoneLicensing.SendLicenseRemovalToFallback(5, p, f, "g", "KEY", salt, url)))
+        Assert.Equal(1, RequestsMade(Sub(url) HelpersAutoprov.dbSync.PhoneLicensing.SendLicenseReset(5, p, f, ResetScheme, "KEY", salt, url)))
+
+        Const ClosedPort As String = "http://127.0.0.1:1/"
+        For Each result In {HelpersAutoprov.dbSync.PhoneLicensing.SendLicenseRemovalToFallback(5, p, f, "g", "KEY", salt, ClosedPort),
+                            HelpersAutoprov.dbSync.PhoneLicensing.SendLicenseReset(5, p, f, ResetScheme, "KEY", salt, ClosedPort),
+                            HelpersAutoprov.dbSync.PhoneLicensing.SendSyncRequest(AutoprovLibs.v2.Config.GetConfig(False, 0), 5, False, p, f, RequestType.SendLicensesSyncRequest, Now, "", salt, ClosedPort)}
+            Assert.Equal(ErrorType.Exception, result.Errors.Single().Type)
         Next
     End Sub
 

@@ -59,11 +59,10 @@ Public Class Application
                 End If
                 If reloadValue Then
                     'This will create a variable. If already exists then update existing one.
-                    Application.SetApplicationGlobalVariable(varName, True)
-                    ' The stamp is written after the reload and uses Now, the same clock
-                    ' ReloadAutoprovAppicationData writes into the config, so the two can be
-                    ' compared.
-                    SetAppVarNameTimeStamp(varNameTimeStamp)
+                    ' The stamp is written only after a reload that succeeded, so a failed one is
+                    ' tried again, and uses Now, the same clock ReloadAutoprovAppicationData writes
+                    ' into the config, so the two can be compared.
+                    If Application.SetApplicationGlobalVariable(varName, True) Then SetAppVarNameTimeStamp(varNameTimeStamp)
                 End If
             End If
         End Sub
@@ -170,9 +169,9 @@ Public Class Application
     End Function
     ''' <summary>
     ''' Builds the value only when reloadValue is set or the entry is missing; otherwise the cached
-    ''' value is kept.
+    ''' value is kept. Returns False when building the value failed.
     ''' </summary>
-    Public Shared Sub SetApplicationGlobalVariable(varName As String, Optional reloadValue As Boolean = False)
+    Public Shared Function SetApplicationGlobalVariable(varName As String, Optional reloadValue As Boolean = False) As Boolean
         Dim app As HttpApplicationState = HttpContext.Current.Application
         Try
             ' Poll data with fewer than 6 tables, or any table without columns, is dropped so that
@@ -228,11 +227,14 @@ Public Class Application
                 app.UnLock()
             End If
         Catch ex As Exception
-            ' Errors are logged and not rethrown, so callers cannot tell whether the value was
-            ' refreshed.
+            ' Errors are logged and not rethrown; the lock is released and the result tells
+            ' callers that the value was not refreshed.
+            app.UnLock()
             Log.WriteLog("SetApplicationGlobalVariable", String.Format("Application({0}). Error: {1}", varName, ex.Message))
+            Return False
         End Try
-    End Sub
+        Return True
+    End Function
 
 End Class
 End Namespace

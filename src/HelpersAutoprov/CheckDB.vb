@@ -30,7 +30,7 @@ Partial Public Class Queries
                 res.Add(New TableField("Email", FieldType.type_MediumText, "Position"))
                 res.Add(New TableField("WebSite", FieldType.type_MediumText, "Email"))
                 res.Add(New TableField("Street", FieldType.text, "WebSite"))
-                res.Add(New TableField("Zip", FieldType.type_smallint, "Street"))
+                res.Add(New TableField("Zip", FieldType.text, "Street"))
                 res.Add(New TableField("City", FieldType.text, "Zip"))
                 res.Add(New TableField("Country", FieldType.text, "City"))
                 res.Add(New TableField("SDI", FieldType.type_int, "Country"))
@@ -88,7 +88,7 @@ Partial Public Class Queries
                 res.Add(New TableField("description", FieldType.text, "active"))
                 res.Add(New TableField("priorPoll", FieldType.type_bool, "description"))
                 res.Add(New TableField("pollIndex", FieldType.type_int, "priorPoll"))
-                res.Add(New TableField("params", FieldType.type_MediumText, "pollForceMessage"))
+                res.Add(New TableField("params", FieldType.type_MediumText, "pollIndex"))
                 res.Add(New TableField("Deleted", FieldType.type_bool, "params"))
                 res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
 
@@ -107,8 +107,7 @@ Partial Public Class Queries
                 res.Add(New TableField("GUID", FieldType.type_guid, , , , True))
                 res.Add(New TableField("schemeGUID", FieldType.type_guid, "GUID"))
                 res.Add(New TableField("accountGUID", FieldType.type_guid, "SchemeGUID"))
-                res.Add(New TableField("reqID", FieldType.type_guid, "accountGUID"))
-                res.Add(New TableField("reqLIC", FieldType.text, "reqID"))
+                res.Add(New TableField("reqLIC", FieldType.text, "accountGUID"))
                 res.Add(New TableField("reqLCID", FieldType.type_guid, "reqLIC"))
                 res.Add(New TableField("LicenseKey", FieldType.type_guid, "reqLCID"))
                 res.Add(New TableField("VersionID", FieldType.type_guid, "LicenseKey"))
@@ -140,8 +139,8 @@ Partial Public Class Queries
 
                 End Try
 
-                ' Errors are discarded here too, so a table that has no reqID column does not stop
-                ' the method.
+                ' reqID is no longer a column of the table. Errors are discarded here too, so a table
+                ' that has no reqID column does not stop the method.
                 Try
                     Dim dropSql = String.Format("ALTER TABLE {0} DROP reqID;",
                                      tableName)
@@ -199,7 +198,7 @@ Partial Public Class Queries
                 res.Add(New TableField("lcid", FieldType.type_smallint, "paramsType"))
                 res.Add(New TableField("messageType", FieldType.type_int, "lcid"))
                 res.Add(New TableField("params", FieldType.type_text_large, "messageType"))
-                res.Add(New TableField("Deleted", FieldType.type_bool, "messageXML"))
+                res.Add(New TableField("Deleted", FieldType.type_bool, "params"))
                 res.Add(New TableField("RoboTimeStamp", FieldType.type_timestamp, "Deleted", True))
 
                 HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_params), res)

@@ -45,6 +45,7 @@ Public Class Installer
                 params(2) = True
                 desParentObject.Invoke("AppCreate3", params)
                 desParentObject.Properties("AppIsolated")(0) = "2"
+                desParentObject.CommitChanges()
             Else
                 Throw New Exception("Only virtual directories can be assigned to application pools")
             End If

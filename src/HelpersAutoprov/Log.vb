@@ -300,7 +300,7 @@ Public Class Log
         Try
             Dim fileInfo = New System.IO.FileInfo(logFilePath)
             If fileInfo.Exists AndAlso fileInfo.Length > maxLength Then
-                fileInfo.MoveTo(String.Format("{0}_{1}", Format(Now, "yyyyMMdd_HHmmss"), fileInfo.Name))
+                fileInfo.MoveTo(IO.Path.Combine(fileInfo.DirectoryName, String.Format("{0}_{1}", Format(Now, "yyyyMMdd_HHmmss"), fileInfo.Name)))
                 fileInfo.Delete()
             End If
         Catch ex As Exception

@@ -54,7 +54,7 @@ Partial Public Class Queries
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
                 tableFields.Add(New TableField("LicenseCodeGUID", FieldType.guid, "GUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("Params", FieldType.long_text, "IsActive", False, "", False, False, ""))
+                tableFields.Add(New TableField("Params", FieldType.long_text, "LicenseCodeGUID", False, "", False, False, ""))
                 tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "Params", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_params), tableFields)

@@ -126,9 +126,9 @@ Partial Public Class Queries
             'PollReloads
             fields = "GUID, SchemeGUID, AccountGUID, PollActionID, PollDateLimit"
 
-            ' PollActionID>'' drops rows whose action is empty or NULL. Unlike messages, reloads
-            ' are not narrowed to the active schemes here.
-            filter = String.Format("PollActionID>'' AND {1}", schemeIDs, Common.FieldDateLimit("PollDateLimit"))
+            ' PollActionID>'' drops rows whose action is empty or NULL. As with messages, only
+            ' reloads of the active schemes are kept.
+            filter = String.Format("SchemeGUID IN ({0}) AND PollActionID>'' AND {1}", schemeIDs, Common.FieldDateLimit("PollDateLimit"))
 
             dtPollReloads = SQL2.SELECT_FROM_TABLE(dbTables.PollReload, fields, , , filter)
 

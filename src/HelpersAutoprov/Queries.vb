@@ -280,7 +280,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("GUID", FieldType.varchar32, "", False, "", True, False, ""))
                     fields.Add(New TableField("Description", FieldType.varchar128, "GUID", False, "", False, False, ""))
                     fields.Add(New TableField("IPAddresses", FieldType.varchar255, "Description", False, "", False, False, ""))
-                    fields.Add(New TableField("ValidUntil", FieldType.datetime_minutes, "IPAddresse", False, "", False, False, ""))
+                    fields.Add(New TableField("ValidUntil", FieldType.datetime_minutes, "IPAddresses", False, "", False, False, ""))
                     fields.Add(New TableField("CreatedBy", FieldType.varchar32, "ValidUntil", False, "", False, False, ""))
                     fields.Add(New TableField("LastChangeBy", FieldType.varchar32, "CreatedBy", False, "", False, False, ""))
                     ' Unlike the other definitions, RoboTimeStamp names no preceding field here.
@@ -316,7 +316,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("active", FieldType.int, "GroupGUID", False, "", False, False, ""))
                     fields.Add(New TableField("description", FieldType.varchar128, "active", False, "", False, False, ""))
                     fields.Add(New TableField("pollIndex", FieldType.int_unsigned, "description", False, "", False, False, ""))
-                    fields.Add(New TableField("intUsername", FieldType.varchar128, "AccountCredetialsGUID", False, "", False, False, ""))
+                    fields.Add(New TableField("intUsername", FieldType.varchar128, "pollIndex", False, "", False, False, ""))
                     fields.Add(New TableField("intPassword", FieldType.varchar128, "intUsername", False, "", False, False, ""))
                     fields.Add(New TableField("pcInfo", FieldType.varchar255, "intPassword", False, "", False, False, ""))
                     ' pcInfo and CostUnit both name intPassword as their preceding field.
@@ -339,7 +339,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("Username", FieldType.varchar128, "DisplayName", False, "", False, False, ""))
                     fields.Add(New TableField("AuthUsername", FieldType.varchar128, "Username", False, "", False, False, ""))
                     fields.Add(New TableField("Password", FieldType.varchar128, "AuthUsername", False, "", False, False, ""))
-                    fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "Deleted", False, "", False, False, ""))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "Password", False, "", False, False, ""))
                     CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), fields)
                 End Sub
                 ''' <summary>

@@ -20,7 +20,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("GUID", FieldType.String, "", True, False))
                 fields.Add(New TableField("SchemeGUID", FieldType.String, "", False, False))
                 fields.Add(New TableField("FileName", FieldType.String, "", False, False))
-                fields.Add(New TableField("FileSize", FieldType.Date, "0", False, False))
+                fields.Add(New TableField("FileSize", FieldType.Integer, "0", False, False))
                 fields.Add(New TableField("FileBytes", FieldType.Blob, "", False, False))
                 ' The date default is built by OleDbDate from Date.MinValue rather than left
                 ' empty, so rows written without a creation date get that fixed earliest value.

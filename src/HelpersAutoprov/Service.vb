@@ -55,7 +55,7 @@ Public Class SystemConfig
             If dt.Columns.Contains("id") And dt.Columns.Contains("value") Then
                 result = True
                 For Each dr As DataRow In dt.Rows
-                    Dim varValue As String = dr("value")
+                    Dim varValue As String = Convert.ToString(dr("value"))
                     If varValue > "" Then
                         Dim varName As String = dr("id")
                         Select Case varName

@@ -112,8 +112,8 @@ Public Class SoftwareNEW
                 Return New AutoprovLibs.v2.Structures.SoftwareTemplateFileInfo() With {
                     .FileName = filePath.Substring(filePath.LastIndexOf("\") + 1),
                     .FilePath = filePath,
-                    .ProductVersion = fvInfo.ProductVersion.Trim,
-                    .BuildNumber = fvInfo.FileVersion.Trim,
+                    .ProductVersion = If(fvInfo.ProductVersion, "").Trim,
+                    .BuildNumber = If(fvInfo.FileVersion, "").Trim,
                     .SoftwareVersionInt = fvInfo.FileMajorPart * 1000000 + fvInfo.FileMinorPart * 1000 + fvInfo.FileBuildPart,
                     .MSIEnabled = True
                 }

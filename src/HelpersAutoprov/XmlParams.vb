@@ -205,7 +205,7 @@ Public Class XmlParams2
 
     ''' <summary>
     ''' Entries hold "name=value" in their value column. The first enabled entry whose text starts
-    ''' with paramName, ignoring case, wins, so "port" also matches "port2=..." if that comes first.
+    ''' with paramName and "=", ignoring case, wins, so "port" does not match "port2=...".
     ''' "SIP_PORT" against "sip_port=5060" returns "5060"; no match returns "".
     ''' </summary>
     Public Shared Function getParamValue(ByVal paramName As String) As String
@@ -214,7 +214,7 @@ Public Class XmlParams2
         Dim paramsDS As DataSet = XmlParamsReader.ReadTemplateXml(False, False, err)
         If paramsDS IsNot Nothing AndAlso paramsDS.Tables.Contains("xwcg_param") Then
             For Each param As DataRow In paramsDS.Tables("xwcg_param").Select("enabled=1 AND value>''")
-                If CStr(param("value")).ToLower.StartsWith(paramName.ToLower) Then
+                If CStr(param("value")).ToLower.StartsWith(paramName.ToLower & "=") Then
                     paramValue = CStr(param("value"))
                     Exit For
                 End If

@@ -278,7 +278,8 @@ Namespace HelpersAutoprov
                     End If
 
                 Catch ex As Exception
-
+                    Log.WriteSyncErrorLog(Nothing, ex)
+                    Result.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.Exception, ex.Message))
                 End Try
 
                 ' Callers always get a SyncResult back. Success is judged by an empty Errors list,
@@ -394,8 +395,6 @@ Namespace HelpersAutoprov
                     Dim targetURL As String = String.Format("{0}services.aspx?license_removal", targetServerBaseURL)
 
                     Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
-                    Dim webClient As New Net.WebClient
-                    Dim responseArray As Byte() = webClient.UploadData(targetURL, "POST", requestByteArray)
 
                     ' Request
                     Dim req As System.Net.WebRequest = System.Net.WebRequest.Create(targetURL)
@@ -454,6 +453,7 @@ Namespace HelpersAutoprov
 
                 Catch ex As Exception
                     Log.WriteSyncErrorLog(Nothing, ex)
+                    Result.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.Exception, ex.Message))
                 End Try
 
                 Return Result
@@ -541,8 +541,6 @@ Namespace HelpersAutoprov
                     Dim targetURL As String = String.Format("{0}services.aspx?license_reset", targetServerBaseURL)
 
                     Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
-                    Dim webClient As New Net.WebClient
-                    Dim responseArray As Byte() = webClient.UploadData(targetURL, "POST", requestByteArray)
 
                     ' Request
                     Dim req As System.Net.WebRequest = System.Net.WebRequest.Create(targetURL)
@@ -600,6 +598,7 @@ Namespace HelpersAutoprov
 
                 Catch ex As Exception
                     Log.WriteSyncErrorLog(Nothing, ex)
+                    Result.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.Exception, ex.Message))
                 End Try
 
                 Return Result

@@ -277,9 +277,9 @@ Public Class libParams
                 [Enum].TryParse(xwcgParam.tempType, xwcgParam.Type)
                 [Enum].TryParse(xwcgParam.tempDataType, xwcgParam.DataType)
                 ' Value has the form "name=value", so "\Foo\Bar=1" gives ParamName "\Foo\Bar" and
-                ' ParamValue "1". Without "=", ParamValue stays Nothing unless the type is
-                ' TextArea.
-                Dim strParts = Split(xwcgParam.Value, "=")
+                ' ParamValue "1"; a value holding "=" is kept whole. Without "=", ParamValue stays
+                ' Nothing unless the type is TextArea.
+                Dim strParts = Split(xwcgParam.Value, "=", 2)
                 xwcgParam.ParamName = strParts(0)
                 If xwcgParam.Type = Structures.BaseParams.Enums.xwcg_param_type.TextArea Then
                     ' TextArea values come from the element text, not from the value attribute.
@@ -528,17 +528,19 @@ Public Class libParams
     ''' Rebuilds both lists in base definition order, walking every group including disabled ones.
     ''' Parameters not in the base definition are dropped. The old skip list is replaced entirely,
     ''' and each base parameter missing from AprParams gets its base value plus an ALWAYS skip
-    ''' entry.
+    ''' entry. An account group's parameters go by their numbered names, as in ReadBaseParams.
     ''' </summary>
     Public Sub ConcatXmlParamsAndSkips()
         Dim AprParamsNew As New List(Of AprParam)
         Dim AprSkipListNew As New List(Of AprSkip)
         For Each Group In BaseParams.Params.Groups
             For Each xwcgParam In Group.Params
-                Dim Find = AprParams.Find(Function(x) Common.StringsEqual(x.Name, xwcgParam.ParamName))
+                Dim ParamName = xwcgParam.ParamName
+                If Group.IsAccountManagment AndAlso ParamName.StartsWith("\Accounts\Account\") Then ParamName = $"\Accounts\Account_{Group.AccountManagmentIndex}\" & ParamName.Substring("\Accounts\Account\".Length)
+                Dim Find = AprParams.Find(Function(x) Common.StringsEqual(x.Name, ParamName))
                 If Find Is Nothing Then
-                    AprParamsNew.Add(New AprParam With {.Name = xwcgParam.ParamName, .Value = xwcgParam.ParamValue})
-                    AprSkipListNew.Add(New AprSkip(xwcgParam.ParamName, Enums.SkipListValue.ALWAYS))
+                    AprParamsNew.Add(New AprParam With {.Name = ParamName, .Value = xwcgParam.ParamValue})
+                    AprSkipListNew.Add(New AprSkip(ParamName, Enums.SkipListValue.ALWAYS))
                 Else
                     AprParamsNew.Add(Find)
                 End If

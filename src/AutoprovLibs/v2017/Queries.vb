@@ -431,10 +431,10 @@ Public Class Queries
         Try
             Dim dR As DataRow = HelpersObnorelPublic.SQL2.SELECT_ROW_FROM_TABLE(tableName, strTicket, "strTicket", "")
             If Not dR Is Nothing Then
-                ret = True
                 strSIPUser = dR("strSIPUser")
                 strSIPPassword = dR("strSIPPassword")
                 strSIPDisplayName = dR("strSIPDisplayName")
+                ret = True
             End If
         Catch ex As Exception
 
