@@ -100,8 +100,8 @@ Public Class Application
                                             ServiceType As AutoprovSharedLibs.Enums.Services.ServiceType
                                             ) As Boolean
             Dim conf As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(False, Nothing)
-            Dim inte As AutoprovLibs.v2.Structures.Config.Interaction = Nothing
-            Dim updateNedded As Boolean = False
+            Dim interaction As AutoprovLibs.v2.Structures.Config.Interaction = Nothing
+            Dim updateNeeded As Boolean = False
 
             Dim interactionType As AutoprovLibs.v2.Structures.Config.Enums.InteractionType = AutoprovLibs.v2.Structures.Config.Enums.InteractionType.NotSet
             Select Case ServiceType
@@ -113,16 +113,16 @@ Public Class Application
             ' Any value above zero counts as mapped, so the four mapped interaction types must be
             ' positive.
             If interactionType > 0 Then
-                inte = New AutoprovLibs.v2.Structures.Config.Interaction() With {.Type = interactionType, .TimeStamp = Now()}
+                interaction = New AutoprovLibs.v2.Structures.Config.Interaction() With {.Type = interactionType, .TimeStamp = Now()}
 
-                Dim cEx As AutoprovLibs.v2.Structures.Config.Interaction = conf.Interactions.Find(Function(x) x.Type = interactionType)
+                Dim existing As AutoprovLibs.v2.Structures.Config.Interaction = conf.Interactions.Find(Function(x) x.Type = interactionType)
                 ' Remove, then add, keeps at most one interaction per type.
-                If cEx IsNot Nothing Then conf.Interactions.Remove(cEx) 'Existing
-                conf.Interactions.Add(inte)
-                updateNedded = True
+                If existing IsNot Nothing Then conf.Interactions.Remove(existing)
+                conf.Interactions.Add(interaction)
+                updateNeeded = True
             End If
 
-            If updateNedded Then
+            If updateNeeded Then
                 Return AutoprovLibs.v2.Config.SaveConfig(conf)
             End If
             Return False

@@ -67,8 +67,8 @@ Public Class Common
                                         "local_windows_10", _
                                         "7fec1696b10d4e4391bb32060342e503"}
         ' Exact, case-sensitive match against the fixed list; Nothing never matches.
-        Dim customerScope As Integer = Array.IndexOf(melvaRexs, customerGUID)
-        Return (customerScope > -1)
+        Dim index As Integer = Array.IndexOf(melvaRexs, customerGUID)
+        Return (index > -1)
     End Function
 
     Public Shared Function IsMelvaRexSuperAdmin(ByVal customerGUID As String, ByVal agentType As Enums.AgentType) As Boolean

@@ -23,10 +23,10 @@ Public Class Log
             ' 2,097,152 bytes.
             Dim filePath = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovEditor.log", HttpContext.Current.Request.PhysicalApplicationPath)
             Log.DeleteFileIfTooBig(filePath, 1024 * 1024 * 2)
-            Dim L As Integer = 0
+            Dim responseLength As Integer = 0
             ' A Nothing response is logged as a length of 0.
-            If Not respBytes Is Nothing Then L = respBytes.Length
-            HelpersObnorelPublic.Log.WriteLine(filePath, String.Format("{0}()", functionName), String.Format("Response length: {0} bytes", L))
+            If Not respBytes Is Nothing Then responseLength = respBytes.Length
+            HelpersObnorelPublic.Log.WriteLine(filePath, String.Format("{0}()", functionName), String.Format("Response length: {0} bytes", responseLength))
         Catch
         End Try
     End Sub
@@ -36,7 +36,6 @@ Public Class Log
         Try
             Dim filePath = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovPolls.log", HttpContext.Current.Request.PhysicalApplicationPath)
             Log.DeleteFileIfTooBig(filePath, 1024 * 1024 * 2)
-            Dim L As Integer = 0
             ' The message is the URI on one line, then the poll response with its line breaks
             ' removed. Both lines end with a newline.
             Dim message As String = String.Format("{1}{0}{2}{0}", Environment.NewLine, URI, Replace(respPoll, Environment.NewLine, ""))

@@ -364,8 +364,8 @@ Public Class Params
         If params > "" Then
 
             'Eine Liste aus dem Änderungen aus dem XML aufbauen (nur aktuell --> nicht nach Release-Datum sortiert)
-            Dim altUserId As Integer = 1
-            Dim baseParamsFromXml As Structures.BaseParams = ReadBaseParams(altUserId)
+            Dim maxProxies As Integer = 1
+            Dim baseParamsFromXml As Structures.BaseParams = ReadBaseParams(maxProxies)
 
             Dim newParams As New System.Text.StringBuilder
             Dim skipParams As String = ""

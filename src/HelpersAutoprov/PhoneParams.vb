@@ -7,8 +7,7 @@ Namespace HelpersAutoprov
 Public Class PhoneParams
 
     Public Shared Function GetDbAprParams(params01 As String, params02 As String, params03 As String) As List(Of AprParam)
-        Dim result As List(Of AprParam) = MergeParams(params01, params02, params03)
-        Return result
+        Return MergeParams(params01, params02, params03)
     End Function
 
     ''' <summary>
@@ -22,8 +21,7 @@ Public Class PhoneParams
         If drParams02 IsNot Nothing Then sParams02 = drParams02("params")
         If drParams03 IsNot Nothing Then sParams03 = drParams03("params")
 
-        Dim result As List(Of AprParam) = MergeParams(sParams01, sParams02, sParams03)
-        Return result
+        Return MergeParams(sParams01, sParams02, sParams03)
     End Function
 
     ''' <summary>
@@ -50,8 +48,7 @@ Public Class PhoneParams
         ' Only the third layer is cleaned as group params.
         Dim aprParams03 As List(Of AprParam) = StringToAprParams(params03, isGroupParams:=True)
 
-        Dim result As List(Of AprParam) = MergeParams(aprParams01, aprParams02, aprParams03)
-        Return result
+        Return MergeParams(aprParams01, aprParams02, aprParams03)
     End Function
 
     ''' <summary>

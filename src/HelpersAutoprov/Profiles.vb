@@ -14,8 +14,8 @@ Public Class Profiles
         For Each drScheme As DataRow In dtSchemes.Rows
             Dim Params01 As String = ""
             Dim Params02 As String = ""
-            Dim drParams01() As DataRow = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", drScheme("GUID"), 9))
-            Dim drParams02() As DataRow = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", drScheme("GUID"), 0))
+            Dim drParams01() As DataRow = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", drScheme("GUID"), CInt(AutoprovConsts.ParamsTypes.EditorCustomParams)))
+            Dim drParams02() As DataRow = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", drScheme("GUID"), CInt(AutoprovConsts.ParamsTypes.Params)))
             If drParams01.Length > 0 Then
                 Params01 = drParams01(0)("Params")
             End If

@@ -175,7 +175,7 @@ Partial Public Class Queries
 
         ''' <summary>
         ''' Returns one entry per brand scheme that has a non-empty ParamSalt value in its params
-        ''' rows of type 9.
+        ''' rows of type EditorCustomParams.
         ''' </summary>
         Public Shared Function GetBrandsParamSalts() As List(Of Structures.BrandParamSalt)
             Dim sSQL As New Text.StringBuilder
@@ -185,7 +185,7 @@ Partial Public Class Queries
             sSQL.AppendFormat("SELECT SCH.GUID, PAR.params FROM {0} AS SCH, {1} AS PAR", Queries.dbTables.Schemes, Queries.dbTables.Params)
             sSQL.Append(" WHERE SCH.GUID=PAR.SchemeGUID")
             sSQL.Append(" AND SCH.IsBrand=1")
-            sSQL.AppendFormat(" AND PAR.paramsType={0}", 9)
+            sSQL.AppendFormat(" AND PAR.paramsType={0}", CInt(AutoprovConsts.ParamsTypes.EditorCustomParams))
             ' In VB the replacement "\\\\" is four backslashes, so "\WebApp" becomes "\\\\WebApp".
             ' MySQL reads that literal as two backslashes, and LIKE then reads that as one literal
             ' backslash. With fewer, the backslashes would be taken as escapes and the pattern

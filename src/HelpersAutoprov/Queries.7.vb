@@ -85,9 +85,9 @@ Partial Public Class Queries
                 ' updated from the foreign side, even if its fields differ. If a GUID appears
                 ' twice in the foreign list, both entries are queued, because the lookup only sees
                 ' rows fetched before the loop.
-                Dim exitingLicenseCode = lstLicenseCodes.Find(Function(x) x.GUID = foreignLicenseCode.GUID)
+                Dim existingLicenseCode = lstLicenseCodes.Find(Function(x) x.GUID = foreignLicenseCode.GUID)
 
-                If exitingLicenseCode Is Nothing Then
+                If existingLicenseCode Is Nothing Then
 
                     Dim lstFieldValues As New List(Of SQL2.FieldValue)
 
@@ -157,9 +157,9 @@ Partial Public Class Queries
             For Each foreignLicenseCodeParam In foreignLicenseCodeParams
 
                 ' Existing params are never overwritten. Only GUIDs missing locally are queued.
-                Dim exitingLicenseCode = lstLicenseCodeParams.Find(Function(x) x.GUID = foreignLicenseCodeParam.GUID)
+                Dim existingLicenseCodeParam = lstLicenseCodeParams.Find(Function(x) x.GUID = foreignLicenseCodeParam.GUID)
 
-                If exitingLicenseCode Is Nothing Then
+                If existingLicenseCodeParam Is Nothing Then
 
                     Dim lstFieldValues As New List(Of SQL2.FieldValue)
 
@@ -202,24 +202,24 @@ Partial Public Class Queries
 
                 ' Unlike codes and params, phone rows that already exist can be overwritten,
                 ' depending on the initiation state and timestamp checks below.
-                Dim exitingPhoneID = lstPhoneIDs.Find(Function(x) x.GUID = foreignPhoneID.GUID)
+                Dim existingPhoneID = lstPhoneIDs.Find(Function(x) x.GUID = foreignPhoneID.GUID)
 
                 Dim initiate As Boolean = False
-                If exitingPhoneID Is Nothing Then
+                If existingPhoneID Is Nothing Then
 
                     initiate = True
 
                 Else
                     ' now check if the server phone status has better status than ours
                     ' so we can update it
-                    If exitingPhoneID.Initiated = False And exitingPhoneID.RoboTimeStamp < foreignPhoneID.RoboTimeStamp Then
+                    If existingPhoneID.Initiated = False And existingPhoneID.RoboTimeStamp < foreignPhoneID.RoboTimeStamp Then
                         initiate = True
                     End If
                     ' A local row that is already initiated is replaced only by a newer foreign
                     ' row that is also initiated, so a foreign row that is not initiated can never
                     ' undo a local initiation. For example, local Initiated=1 at 10:00 against
                     ' foreign Initiated=0 at 11:00 keeps the local row.
-                    If exitingPhoneID.Initiated = True And foreignPhoneID.Initiated = True And exitingPhoneID.RoboTimeStamp < foreignPhoneID.RoboTimeStamp Then
+                    If existingPhoneID.Initiated = True And foreignPhoneID.Initiated = True And existingPhoneID.RoboTimeStamp < foreignPhoneID.RoboTimeStamp Then
                         initiate = True
                     End If
 

@@ -20,17 +20,17 @@ Public Class TraceLog
                     If Not String.IsNullOrEmpty(phoneId) Then msg.Append("Phone id:" & vbTab & phoneId)
                     If Not String.IsNullOrEmpty(comment) Then msg.Append("Comment:" & vbTab & comment)
                     Dim sTrace = New System.Diagnostics.StackTrace()
-                    Dim n1 As Integer = 0
+                    Dim depth As Integer = 0
                     ' Each frame is indented one tab deeper than the one before it. The first
                     ' frame is this method.
                     For Each frame As System.Diagnostics.StackFrame In sTrace.GetFrames
-                        Dim i As String = String.Join("", Enumerable.Repeat(vbTab, n1))
+                        Dim indent As String = String.Join("", Enumerable.Repeat(vbTab, depth))
                         msg.AppendLine()
-                        msg.Append(i & frame.GetMethod.Name)
+                        msg.Append(indent & frame.GetMethod.Name)
                         msg.AppendLine()
-                        msg.Append(i & frame.GetMethod.ReflectedType.Name)
+                        msg.Append(indent & frame.GetMethod.ReflectedType.Name)
                         msg.AppendLine()
-                        n1 += 1
+                        depth += 1
                         ' The walk stops after Page.OnInit, which is included. If that frame is
                         ' absent, the whole stack is logged.
                         If frame.GetMethod.Name = "OnInit" And frame.GetMethod.ReflectedType.Name = "Page" Then

@@ -127,7 +127,7 @@ Public Class XmlParams
         End If
         err = ""
         groupDT = getGroups(False, False, err)
-        Dim xwcg_group_Id As DataTable = Nothing
+        Dim groupParamsDT As DataTable = Nothing
         If groupDT IsNot Nothing Then
             ' The filter key is the group's row position, not groupId, because ReadXml numbers
             ' nested parents 0, 1, 2 in document order into xwcg_group_Id. An unknown groupId
@@ -143,21 +143,21 @@ Public Class XmlParams
             If paramsDT IsNot Nothing Then
                 ' Clone copies only the schema and ImportRow copies the rows, leaving the source
                 ' tables untouched.
-                xwcg_group_Id = paramsDT.Clone
+                groupParamsDT = paramsDT.Clone
                 For Each foundDrow As DataRow In paramsDT.Select(String.Format("xwcg_group_Id={0} AND enabled=1", groupIdx))
-                    xwcg_group_Id.ImportRow(foundDrow)
+                    groupParamsDT.ImportRow(foundDrow)
                 Next
                 ' Make sure the target columns exist
                 For Each xwcgColumName As String In {"enabled", "type", "value", "label"}
                     ' Added columns are String and null in every row, so callers can read these
                     ' names even when the XML lacks them.
-                    If Not xwcg_group_Id.Columns.Contains(xwcgColumName) Then
-                        xwcg_group_Id.Columns.Add(New DataColumn(xwcgColumName, GetType(String)))
+                    If Not groupParamsDT.Columns.Contains(xwcgColumName) Then
+                        groupParamsDT.Columns.Add(New DataColumn(xwcgColumName, GetType(String)))
                     End If
                 Next
             End If
         End If
-        Return xwcg_group_Id
+        Return groupParamsDT
 
     End Function
 
@@ -281,7 +281,7 @@ Public Class XmlParams2
         End If
         err = ""
         groupDT = getGroups(False, False, err)
-        Dim xwcg_group_Id As DataTable = Nothing
+        Dim groupParamsDT As DataTable = Nothing
         If groupDT IsNot Nothing Then
             Dim groupIdx As Integer = -1
             For i As Integer = 0 To groupDT.Rows.Count - 1
@@ -291,17 +291,17 @@ Public Class XmlParams2
                 End If
             Next
             If paramsDT IsNot Nothing Then
-                xwcg_group_Id = paramsDT.Clone
+                groupParamsDT = paramsDT.Clone
                 For Each foundDrow As DataRow In paramsDT.Select(String.Format("xwcg_group_Id={0} AND enabled=1", groupIdx))
-                    xwcg_group_Id.ImportRow(foundDrow)
+                    groupParamsDT.ImportRow(foundDrow)
                 Next
                 ' Make sure the target columns exist
                 For Each xwcgColumName As String In {"enabled", "type", "value", "label", "xwcg_list"}
-                    If Not xwcg_group_Id.Columns.Contains(xwcgColumName) Then
+                    If Not groupParamsDT.Columns.Contains(xwcgColumName) Then
                         Try
                             ' A failure adding one of these columns is ignored and the table is
                             ' still returned.
-                            xwcg_group_Id.Columns.Add(New DataColumn(xwcgColumName, GetType(String)))
+                            groupParamsDT.Columns.Add(New DataColumn(xwcgColumName, GetType(String)))
                         Catch ex As Exception
                             ' DO NOTHING
                         End Try
@@ -309,7 +309,7 @@ Public Class XmlParams2
                 Next
             End If
         End If
-        Return xwcg_group_Id
+        Return groupParamsDT
 
     End Function
 

@@ -19,15 +19,15 @@ Namespace HelpersAutoprov
                 ' Default folder used when no config is passed, which is how every caller in this
                 ' class calls it. When a config is given, it must contain a PhoneLicences entry in
                 ' ServerSyncs, because its XmlResultsFolder is read directly.
-                Dim MF As String = "C:\NinjaAutoprovAppData\logs\sync_phone_licenses"
+                Dim logFolder As String = "C:\NinjaAutoprovAppData\logs\sync_phone_licenses"
                 If config IsNot Nothing Then
-                    MF = config.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.ServerSyncType.PhoneLicences).XmlResultsFolder
+                    logFolder = config.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.ServerSyncType.PhoneLicences).XmlResultsFolder
                 End If
 
                 ' One file per second. For example, an error at 14:05:09 goes to
                 ' sync_error_<date>_140509.log, so two errors in the same second target the same
                 ' file name.
-                Dim logfile As String = IO.Path.Combine(MF, String.Format("sync_error_{0:yyyyMMdd_HHmmss}.log", Now))
+                Dim logfile As String = IO.Path.Combine(logFolder, String.Format("sync_error_{0:yyyyMMdd_HHmmss}.log", Now))
                 Dim sb As New System.Text.StringBuilder()
                 ' Writes one line per exception, outermost first, following the InnerException
                 ' chain down to the root cause.
@@ -38,7 +38,7 @@ Namespace HelpersAutoprov
 
                 ' The folder is created on demand, so it must exist before WriteTextData is
                 ' called.
-                Dim WorkingDir As New IO.DirectoryInfo(MF)
+                Dim WorkingDir As New IO.DirectoryInfo(logFolder)
                 If Not WorkingDir.Exists Then
                     WorkingDir.Create()
                 End If
@@ -256,14 +256,14 @@ Namespace HelpersAutoprov
                                     ' Only a full sync, with no licence key, moves the stored sync
                                     ' time. A single-licence sync leaves the next full sync's
                                     ' window unchanged.
-                                    Dim SyncType As v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) (x.Type = Enums.Sync.ServerSyncType.PhoneLicences))
-                                    If SyncType Is Nothing Then
+                                    Dim Sync As v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) (x.Type = Enums.Sync.ServerSyncType.PhoneLicences))
+                                    If Sync Is Nothing Then
                                         Result.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.Could_not_find_server_sync_type_phone_licences, ""))
                                     Else
                                         ' The new time is set on the in-memory config before
                                         ' saving. If SaveConfig fails, this object still holds the
                                         ' new value while the saved config keeps the old one.
-                                        SyncType.TimeStamp = ResponseDateTime
+                                        Sync.TimeStamp = ResponseDateTime
                                         If v2.Config.SaveConfig(config) Then
                                             Result.TimeStampUpdatedTo = ResponseDateTime
                                         Else

@@ -263,7 +263,7 @@ Public Class libParams
     Public Shared Function ReadBaseParams(maxProxies As Integer) As Structures.BaseParams
         ' Only these types carry a value that goes into AprParams. Hidden rows and separator rows
         ' are left out.
-        Dim radioBoxTypes = {Structures.BaseParams.Enums.xwcg_param_type.TextBox, Structures.BaseParams.Enums.xwcg_param_type.Password, Structures.BaseParams.Enums.xwcg_param_type.CheckBox, Structures.BaseParams.Enums.xwcg_param_type.DropDownList, Structures.BaseParams.Enums.xwcg_param_type.TextBoxFile, Structures.BaseParams.Enums.xwcg_param_type.TextArea}
+        Dim valueParamTypes = {Structures.BaseParams.Enums.xwcg_param_type.TextBox, Structures.BaseParams.Enums.xwcg_param_type.Password, Structures.BaseParams.Enums.xwcg_param_type.CheckBox, Structures.BaseParams.Enums.xwcg_param_type.DropDownList, Structures.BaseParams.Enums.xwcg_param_type.TextBoxFile, Structures.BaseParams.Enums.xwcg_param_type.TextArea}
         ' Read from a fixed path on every call. Nothing is cached.
         Dim XMLText As String = InOut.ReadTextData(IO.Path.Combine("C:\NinjaAutoprovAppData\", "base_params.xml"), Nothing)
         Dim xwcgParams = [Data].XMLtoGeneric(Of Structures.BaseParams)(XMLText, "xwcg", Nothing)
@@ -303,12 +303,12 @@ Public Class libParams
             ' plus 0 to 2. With 0 or less, no account groups remain, because the template is still
             ' removed.
             For i As Integer = 0 To maxProxies - 1
-                Dim addID = CType(AccountManagment.Clone, Structures.BaseParams.xwcg_group)
-                addID.GroupId = $"{backupGroupId}_{i}"
-                addID.GroupLabel = $"{backupGroupLabel}{i}"
-                addID.IsAccountManagment = True
-                addID.AccountManagmentIndex = i
-                xwcgParams.Params.Groups.Add(addID)
+                Dim accountGroup = CType(AccountManagment.Clone, Structures.BaseParams.xwcg_group)
+                accountGroup.GroupId = $"{backupGroupId}_{i}"
+                accountGroup.GroupLabel = $"{backupGroupLabel}{i}"
+                accountGroup.IsAccountManagment = True
+                accountGroup.AccountManagmentIndex = i
+                xwcgParams.Params.Groups.Add(accountGroup)
             Next
             ' The template is removed only after the loop. The loop counts by index and does not
             ' enumerate Groups, so adding to Groups inside it is allowed.
@@ -316,7 +316,7 @@ Public Class libParams
         End If
         For Each xwcgGroup In xwcgParams.Params.Groups.FindAll(Function(x) x.Enabled)
             'Zu xwcgParams.AprParams hinzufügen
-            For Each xwcgParam In xwcgGroup.Params.FindAll(Function(x) x.Enabled And x.ParamName > "" And Array.IndexOf(radioBoxTypes, x.Type) > -1)
+            For Each xwcgParam In xwcgGroup.Params.FindAll(Function(x) x.Enabled And x.ParamName > "" And Array.IndexOf(valueParamTypes, x.Type) > -1)
                 Dim ParamName = xwcgParam.ParamName
                 If xwcgGroup.IsAccountManagment Then
                     ' Account template parameter names must be longer than "\Accounts\Account\" or
@@ -558,7 +558,6 @@ Public Class libParams
     Public Overrides Function ToString() As String
         Me.AprSkipList = Me.AprSkipList.OrderBy(Function(x) x.Name).ToList
         Me.AprParams = Me.AprParams.OrderBy(Function(x) x.Name).ToList
-        Dim ret As String
         Dim RetSkipString As New ArrayList
         For Each SkipItem In AprSkipList
             RetSkipString.Add($"{SkipItem.Name}={SkipItem.Value}")
@@ -568,8 +567,7 @@ Public Class libParams
         For Each Param In Me.AprParams
             RetList.Add($"{Param.Name}={Param.Value}")
         Next
-        ret = Common.ArrayToString(RetList, "|")
-        Return ret
+        Return Common.ArrayToString(RetList, "|")
     End Function
 End Class
 End Namespace

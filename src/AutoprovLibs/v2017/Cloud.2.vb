@@ -156,16 +156,16 @@ Partial Public Class Cloud
 
                 If groupSDKSettings IsNot Nothing Then
                     For Each param In groupSDKSettings.Params.FindAll(Function(x) Not String.IsNullOrEmpty(x.BitPattern))
-                        Dim fullParamMame = param.ParamName
+                        Dim fullParamName = param.ParamName
 
-                        If Common.StringsEqual(fullParamMame, "\CompilerValue\MiaSDK\LIC_DEMO_MODE") Then
+                        If Common.StringsEqual(fullParamName, "\CompilerValue\MiaSDK\LIC_DEMO_MODE") Then
                             'consider enablde bit pattern only if app is running in demoo mode
                             If isInDemoMode Then
                                 Dim bitPattern = param.BitPattern
                                 res += Convert.ToUInt64(bitPattern, 16)
                             End If
                         Else
-                            Dim boolIsSDKFunctionalityEnabled = schemeParams.ParamValueIsTrue(fullParamMame)
+                            Dim boolIsSDKFunctionalityEnabled = schemeParams.ParamValueIsTrue(fullParamName)
                             If boolIsSDKFunctionalityEnabled Then
                                 Dim bitPattern = param.BitPattern
                                 res += Convert.ToUInt64(bitPattern, 16)
@@ -284,9 +284,9 @@ Partial Public Class Cloud
 
 
             ''===========================================================================================================================================================
-            Dim lstLocalIP As String = ""
+            Dim localIP As String = ""
             If requestData IsNot Nothing Then
-                lstLocalIP = requestData.LocalIP
+                localIP = requestData.LocalIP
             End If
 
             Dim encryptedProvisioningData As New ResponseXML.EncryptedProvisioningData
@@ -308,7 +308,7 @@ Partial Public Class Cloud
                     .Registered = IIf(license.Registered, 1, 0),
                     .NumberOfLicenses = license.NumberOfLicenses,
                     .RegisteredPhones = license.RegisteredPhones,
-                    .LocalIP = lstLocalIP,
+                    .LocalIP = localIP,
                     .ActionLicenseCheckSuccess = IIf(license.ActionLicenseCheckSuccess, 1, 0),
                     .ActionRegistrationSuccess = IIf(license.ActionRegistrationSuccess, 1, 0),
                     .ActionUnregistrationSuccess = IIf(license.ActionUnregistrationSuccess, 1, 0)
@@ -571,18 +571,18 @@ Partial Public Class Cloud
                     End If
 
                     'FORM: /autoprov/v2/language/form_licensing.aspx
-                    Dim pr = profile.AprParams.Find(Function(x) x.Name = "\WebApp\ParamSalt")
-                    Dim pv = String.Empty
-                    If pr IsNot Nothing Then pv = pr.Value
+                    Dim saltParam = profile.AprParams.Find(Function(x) x.Name = "\WebApp\ParamSalt")
+                    Dim paramSalt = String.Empty
+                    If saltParam IsNot Nothing Then paramSalt = saltParam.Value
 
-                    If String.IsNullOrEmpty(pv) Then
+                    If String.IsNullOrEmpty(paramSalt) Then
                         Dim e As New [Exception]() With {.Code = [Exception].ExceptionCode.NotSet, .Message = $"ParamSalt is empty for SchemeGUID: ""{request.SchemeGUID}"""}
                         exceptions.Add(New [Exception] With {.Code = [Exception].ExceptionCode.param_salt_is_empty_for_profile, .InnerException = e})
                         Response_XML(GLOBAL_LOG, exceptions, requestType, New IncomingParams.Licensing, Nothing, False, Enums.LicenseLevelOfProduct.NotSet)
                         Exit Sub
                     End If
 
-                    data = Cloud.AESCrypto.Decryption.String2String(data, pv)
+                    data = Cloud.AESCrypto.Decryption.String2String(data, paramSalt)
 
                     requestData = HelpersObnorelPublic.Data.QueryStringToObject(Of IncomingParams.Licensing)(data, ";")
                     Call Cloud.Tools.ParseRequestData(requestData)
@@ -778,8 +778,7 @@ Partial Public Class Cloud
                     'Params listed in \skiplist
                     Dim skipListParams As New List(Of Response_Licensing.License.Param)
 
-                    Dim items As List(Of HelpersAutoprov.PhoneParams.AprParam) = params
-                    Dim item As HelpersAutoprov.PhoneParams.AprParam = items.Find(Function(x) Common.StringsEqual(x.Name, "\skiplist"))
+                    Dim item As HelpersAutoprov.PhoneParams.AprParam = params.Find(Function(x) Common.StringsEqual(x.Name, "\skiplist"))
 
                     'We will skip setting params which are located in \skiplist
                     If item IsNot Nothing Then
@@ -1293,8 +1292,7 @@ SEARCH_AGAIN:
                 aesProv.IV = aesProv.Key ' fixed IV using the secret key bytes
 
                 Dim encryptor As Security.Cryptography.ICryptoTransform = aesProv.CreateEncryptor()
-                Dim outputBytes As Byte() = encryptor.TransformFinalBlock(inBytes, 0, inBytes.Length)
-                Return outputBytes
+                Return encryptor.TransformFinalBlock(inBytes, 0, inBytes.Length)
             End Function
         End Class
 
@@ -1320,9 +1318,7 @@ SEARCH_AGAIN:
                     Array.Resize(outBytes, outBytes.Length - 1)
                 End While
 
-                Dim result As String = InOut.ByteArrayToString(outBytes, Text.Encoding.ASCII)
-
-                Return result
+                Return InOut.ByteArrayToString(outBytes, Text.Encoding.ASCII)
             End Function
 
             ' AES Decryption on a base64 string and return output as string.

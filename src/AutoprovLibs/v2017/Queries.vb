@@ -139,7 +139,7 @@ Public Class Queries
             Dim pollCheck As Date = Now.AddSeconds(0 - PollTimer - 1)
             i += 1
             sql.Append(IIf(i = 0, " AND ((", " OR ("))
-            sql.AppendFormat(" SchemeGUID='{0}'", SqlValue(Convert.ToString(sc.GUID)))
+            sql.AppendFormat(" SchemeGUID='{0}'", SqlValue(sc.GUID))
             sql.AppendFormat(" AND PollDate>'{0}'", HelpersObnorelPublic.Common.MySqlDate(pollCheck, True))
             sql.Append(")")
         Next
@@ -271,17 +271,17 @@ Public Class Queries
         sql.AppendFormat(" AND Intpassword='{0}'", SqlValue(intPassword))
         sql.Append(" AND intUsername>''")
         sql.Append(" AND intPassword>''")
-        Dim DR_temp As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(tableName, sql.ToString, "")
+        Dim DT_temp As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(tableName, sql.ToString, "")
         'CHECK ACTIVE GROUP
-        For Each DR In DR_temp.Select("GroupGUID>''")
+        For Each DR In DT_temp.Select("GroupGUID>''")
             If groupIsActive(DR("GroupGUID")) Then
                 ret = DR
                 Exit For
             End If
         Next
         'OR OK IF NO GROUP
-        If ret Is Nothing And DR_temp.Select("GroupGUID=''").Length > 0 Then
-            ret = DR_temp.Select("GroupGUID=''")(0)
+        If ret Is Nothing And DT_temp.Select("GroupGUID=''").Length > 0 Then
+            ret = DT_temp.Select("GroupGUID=''")(0)
         End If
 
         Return ret
@@ -312,17 +312,17 @@ Public Class Queries
             sql.AppendFormat(" AND CRE.Password>'' AND CRE.Password='{0}'", SqlValue(password))
         End If
         sql.Append(" ORDER BY CRE.CredentialsIndex ASC")
-        Dim DR_temp As DataTable = HelpersObnorelPublic.SQL2.GetDataTable(sql)
+        Dim DT_temp As DataTable = HelpersObnorelPublic.SQL2.GetDataTable(sql)
         'CHECK ACTIVE GROUP
-        For Each DR In DR_temp.Select("GroupGUID>''")
+        For Each DR In DT_temp.Select("GroupGUID>''")
             If groupIsActive(DR("GroupGUID")) Then
                 ret = DR
                 Exit For
             End If
         Next
         'OR OK IF NO GROUP
-        If ret Is Nothing And DR_temp.Select("GroupGUID=''").Length > 0 Then
-            ret = DR_temp.Select("GroupGUID=''")(0)
+        If ret Is Nothing And DT_temp.Select("GroupGUID=''").Length > 0 Then
+            ret = DT_temp.Select("GroupGUID=''")(0)
         End If
 
         Return ret
@@ -408,17 +408,17 @@ Public Class Queries
         sql.AppendFormat(" AND ACC.schemeGUID='{0}'", SqlValue(schemeGUID))
         sql.AppendFormat(" AND ACC.intUsername='{0}'", SqlValue(intUsername))
         sql.AppendFormat(" AND ACC.intpassword='{0}'", SqlValue(intPassword))
-        Dim DR_temp As DataTable = HelpersObnorelPublic.SQL2.GetDataTable(sql)
+        Dim DT_temp As DataTable = HelpersObnorelPublic.SQL2.GetDataTable(sql)
         'CHECK ACTIVE GROUP
-        For Each DR In DR_temp.Select("GroupGUID>''")
+        For Each DR In DT_temp.Select("GroupGUID>''")
             If groupIsActive(DR("GroupGUID")) Then
                 ret = DR
                 Exit For
             End If
         Next
         'OR OK IF NO GROUP
-        If ret Is Nothing And DR_temp.Select("GroupGUID=''").Length > 0 Then
-            ret = DR_temp.Select("GroupGUID=''")(0)
+        If ret Is Nothing And DT_temp.Select("GroupGUID=''").Length > 0 Then
+            ret = DT_temp.Select("GroupGUID=''")(0)
         End If
 
         Return ret
@@ -741,7 +741,7 @@ Public Class Queries
             strW &= " GROUP BY SCH.GUID"
 
             Dim dt As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(strT, strC, "SCH.Description", HelpersObnorelPublic.SQL2.OrderBY.ASC, strW, 0)
-            Return CType(HelpersObnorelPublic.Data.DataTableToList(Of Structures.StatsLicensesCounters)(dt), List(Of Structures.StatsLicensesCounters))
+            Return HelpersObnorelPublic.Data.DataTableToList(Of Structures.StatsLicensesCounters)(dt)
         End Function
 
     End Class

@@ -45,8 +45,8 @@ Public Class Tools
 
     Public Shared Function BuildConfigurationXML(ByVal incomingData As HandlerRequest) As XmlDocument
         Dim sipAccounts As New List(Of Structures.ResponseXML.RootProvisioning.c_Provisioning.c_SipAccount)
-        Dim SipAccount As New List(Of Structures.ResponseXML.Param)
-        With SipAccount
+        Dim sipAccountParams As New List(Of Structures.ResponseXML.Param)
+        With sipAccountParams
             For Each prp In GetType(HandlerRequest.c_SipAccount).GetProperties().ToList
                 If prp.Name <> "UniqueIDOfAccount" Then
                     .Add(New Structures.ResponseXML.Param With {.Name = prp.Name, .Value = prp.GetValue(incomingData.SipAccount)})
@@ -56,7 +56,7 @@ Public Class Tools
         sipAccounts.Add(New Structures.ResponseXML.RootProvisioning.c_Provisioning.c_SipAccount With {.Table = "tblSettingsSIPAccountsValues",
                                                                                                       .prefix = "attr_SIPAcc_",
                                                                                                       .UniqueIDOfAccount = incomingData.SipAccount.UniqueIDOfAccount,
-                                                                                                      .Params = SipAccount})
+                                                                                                      .Params = sipAccountParams})
 
         Dim licenseParams As New List(Of Structures.ResponseXML.Param)
         With licenseParams
@@ -68,16 +68,16 @@ Public Class Tools
 
         Dim WebLicURLs As New List(Of Structures.ResponseXML.Param)
         With WebLicURLs
-            For Each prp In incomingData.Licensing.WebLicURLs
-                .Add(New Structures.ResponseXML.Param With {.Name = "WebLicURL", .SetValue = IIf(prp.SetValue <> 0, 1, 0), .Value = prp.URL})
-            Next prp
+            For Each url In incomingData.Licensing.WebLicURLs
+                .Add(New Structures.ResponseXML.Param With {.Name = "WebLicURL", .SetValue = IIf(url.SetValue <> 0, 1, 0), .Value = url.URL})
+            Next url
         End With
 
         Dim LicURLs As New List(Of Structures.ResponseXML.Param)
         With LicURLs
-            For Each prp In incomingData.Licensing.LicURLs
-                .Add(New Structures.ResponseXML.Param With {.Name = "LicURL", .SetValue = IIf(prp.SetValue <> 0, 1, 0), .Value = prp.URL})
-            Next prp
+            For Each url In incomingData.Licensing.LicURLs
+                .Add(New Structures.ResponseXML.Param With {.Name = "LicURL", .SetValue = IIf(url.SetValue <> 0, 1, 0), .Value = url.URL})
+            Next url
         End With
         Dim Licensing As New Structures.ResponseXML.EncryptedProvisioningData.c_Licensing With {.WebLicURLs = New Structures.ResponseXML.EncryptedProvisioningData.shared_URLs With {.Params = WebLicURLs},
                                                                                                .LicURLs = New Structures.ResponseXML.EncryptedProvisioningData.shared_URLs With {.Params = LicURLs}}
@@ -118,8 +118,7 @@ Public Class Tools
         Dim bytes() As Byte = HelpersObnorelPublic.XML.Converts.XmlDocToBytes(docEncryptedProvisioningData)
         Dim str As String = v2017.Cloud.AESCrypto.Encryption.Bytes2String(bytes, v2017.Cloud.AES_Encryption_SDK_INTERN_KEY)
         Dim provisionData As New Structures.ResponseXML.RootProvisioning With {.Provisioning = New Structures.ResponseXML.RootProvisioning.c_Provisioning With {.SipSccounts = sipAccounts, .EncryptedProvisioningData = str}}
-        Dim docProvisionData As XmlDocument = HelpersObnorelPublic.Data.GenericToXML(provisionData, "root")
-        Return docProvisionData
+        Return HelpersObnorelPublic.Data.GenericToXML(provisionData, "root")
     End Function
 
 End Class
