@@ -64,7 +64,7 @@ Namespace HelpersObnorelPublic
 
         ''' <summary>
         ''' The object as UTF-8 XML bytes. With encrypt, the bytes are AES-encrypted with the key
-        ''' (see Encrypt) and handed back as ASCII Base64 text.
+        ''' (see AesEncrypt) and handed back as ASCII Base64 text.
         ''' </summary>
         Public Shared Function SerializeObject(Of T)(obj As T, encrypt As Boolean, key As String) As Byte()
             Dim bytes As Byte() = Serialize(obj, GetType(T), GetType(T).Name)

@@ -126,7 +126,7 @@ Namespace HelpersObnorelPublic
             Return FillTable(sql.ToString())
         End Function
 
-        ''' <summary>The text with its values as the parameters @p0, @p1... in order (new SQL of AutoprovLibs.v1.KeysLicense).</summary>
+        ''' <summary>The text with its values as the parameters @p0, @p1... in order.</summary>
         Public Shared Function GetDataTable(sql As String, values As IList) As DataTable
             Return FillTable(sql, values)
         End Function

@@ -4,7 +4,7 @@ Imports HelpersObnorelPublic.SQL2
 Imports Q17 = AutoprovLibs.v2017.Queries
 
 ''' <summary>
-''' Jobs 4, 5, 9, 10 and 11: schema check and seeding, the application data cache, the poll registry with the request
+''' Schema check and seeding, the application data cache, the poll registry with the request
 ''' log and account lookups, the phone id / licence key lookup and the scheme files, in-process on the Primary's
 ''' database (the schema check also on a throwaway MariaDB database and on SQLite files).
 ''' </summary>
@@ -39,7 +39,7 @@ Public Class DatabaseJobsTests
         End Try
     End Sub
 
-#Region "Job 4: schema check and seeding"
+#Region "Schema check and seeding"
     <Fact>
     Public Sub CheckDbTables_OnAFreshMariaDbDatabase_BuildsTheSchemaAndSeedsOnce()
         UseSite()
@@ -100,7 +100,7 @@ Public Class DatabaseJobsTests
     End Sub
 #End Region
 
-#Region "Job 5: application data cache"
+#Region "Application data cache"
     <Fact>
     Public Sub Cache_LoadsPollDataBrandSaltsAndProfilesFromTheDatabase()
         UseSite()
@@ -178,7 +178,7 @@ Public Class DatabaseJobsTests
     End Sub
 #End Region
 
-#Region "Job 9: poll registry, request log, account lookups"
+#Region "Poll registry, request log, account lookups"
     <Fact>
     Public Sub PollRegistry_AddsUpdatesCountsAndRemovesPolls()
         UseSite()
@@ -270,7 +270,7 @@ Public Class DatabaseJobsTests
     End Sub
 #End Region
 
-#Region "Job 10: phone id / licence key lookup"
+#Region "Phone id / licence key lookup"
     <Fact>
     Public Sub Licensing_FindsTheKeyOfAPhoneAndMovesItToTheNewPhoneId()
         UseSite()
@@ -293,7 +293,7 @@ Public Class DatabaseJobsTests
     End Sub
 #End Region
 
-#Region "Job 11: scheme files"
+#Region "Scheme files"
     <Fact>
     Public Sub GetFiles_GivesTheNewestFilePerNameWithAndWithoutBytes()
         UseSite()

@@ -2,7 +2,7 @@ Imports System.DirectoryServices
 Imports HelpersAutoprov
 
 ''' <summary>
-''' Job 17: the application-pool installer on the IIS metabase stand-in, in a temporary working folder (the metabase
+''' The application-pool installer on the IIS metabase stand-in, in a temporary working folder (the metabase
 ''' file is C:\NinjaAutoprovAppData\/iis_metabase.xml relative to it).
 ''' </summary>
 Public Class InstallerTests

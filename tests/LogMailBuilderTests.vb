@@ -21,7 +21,7 @@ Friend Class PageRequest
 End Class
 
 ''' <summary>
-''' Job 13: the file logs, in a request context on a temporary working folder (the log paths are fixed Windows paths,
+''' The file logs, in a request context on a temporary working folder (the log paths are fixed Windows paths,
 ''' relative names here), so the Primary's data folder gets no test logs. The working folder is restored after.
 ''' </summary>
 Public Class LogTests
@@ -150,7 +150,7 @@ Public Class LogTests
 End Class
 
 ''' <summary>
-''' Job 14: report mail through Notifications.SendMail to mail.mailhost.example:25, the local SMTP server of the start
+''' Report mail through Notifications.SendMail to mail.mailhost.example:25, the local SMTP server of the start
 ''' script, which keeps each message as a file in data/mail/Maildir/new.
 ''' </summary>
 Public Class MailTests
@@ -195,7 +195,7 @@ Public Class MailTests
 End Class
 
 ''' <summary>
-''' Job 15: the URL and XML builders; their encrypted parts are read back with Cloud.AESCrypto.
+''' The URL and XML builders; their encrypted parts are read back with Cloud.AESCrypto.
 ''' </summary>
 Public Class BuilderTests
 

@@ -7,8 +7,8 @@ Imports libParams = AutoprovLibs.v2.libParams
 Imports PackageType = AutoprovLibs.v2.Setup.SoftwarePackageType
 
 ''' <summary>
-''' Jobs 6 (scheme parameters), 7 (software package), 8 (system configuration file) and 12 (contacts export),
-''' in-process on the Primary's database. Jobs that write files run in a fresh data folder laid by start.sh.
+''' Scheme parameters, software package, system configuration file and contacts export,
+''' in-process on the Primary's database. Tests that write files run in a fresh data folder laid by start.sh.
 ''' </summary>
 Public Class ParamsAndFilesTests
     Private Shared ReadOnly NL As String = Environment.NewLine
@@ -77,13 +77,13 @@ Public Class ParamsAndFilesTests
     <Fact>
     Public Sub Params_KeepErrorParamsAndMergeSkipLists()
         UseSite()
-        ' Error params alone (issue 7 item 5); %AUTOPROVTERMINALURL% becomes the licence's autoprovURL.
+        ' Error params alone; %AUTOPROVTERMINALURL% becomes the licence's autoprovURL.
         Dim errorOnly = Params.getParams("", "", "\Err=1" & NL & ";\Comment=1" & NL & "\Url=%AUTOPROVTERMINALURL%")
         Assert.Equal("1", Params.GetParamValue(errorOnly, "\err", Params.paramsListDelimiter.ParamsSeparator))
         Assert.Equal(License.autoprovURL, Params.GetParamValue(errorOnly, "\Url", Params.paramsListDelimiter.ParamsSeparator))
         Assert.DoesNotContain("Comment", errorOnly)
 
-        ' Scheme params over editor params; both skip lists merged (issue 7 item 6), then base params found in neither added as ALWAYS.
+        ' Scheme params over editor params; both skip lists merged, then base params found in neither added as ALWAYS.
         Dim merged = Params.getParams("\SkipList=\Settings\Language=NEVER" & NL & "\Settings\Language=de" & NL & "\E=1", "\SkipList=\Audio\EchoCancellation=ALWAYS" & NL & "\Settings\Language=fr", "")
         Assert.StartsWith("\SkipList=\Audio\EchoCancellation=ALWAYS::\Settings\Language=NEVER::\Settings\AutoUpdate=ALWAYS::", merged)
         Assert.EndsWith("|\Settings\Language=fr|\E=1|", merged)
@@ -163,7 +163,7 @@ Public Class ParamsAndFilesTests
                 Assert.Equal({20, 20, 100, 20, 50, 20}, {accounts, agents, allLogs, groups, logs, schemes})
                 Assert.True(File.Exists(cfg))
 
-                ' Values edited in the file come back (countGroups: issue 7 item 7); an empty software folder is written back.
+                ' Values edited in the file come back (countGroups); an empty software folder is written back.
                 Dim doc As New XmlDocument
                 Using r As New StreamReader(cfg)
                     doc.Load(r)
