@@ -66,61 +66,29 @@ Namespace HelpersObnorelPublic
         Public Class MySQL
             Public Class CheckDB
 
-                ''' <summary>The callers use several spellings for one type; each spelling is a member.</summary>
                 Public Enum FieldType
                     guid
-                    type_guid
-                    short_guid
                     varchar32
                     varchar64
                     varchar128
                     varchar255
-                    varchar
-                    varchar_byte
-                    text255
-                    [char]
-                    short_string
-                    medium_string
-                    long_string
-                    [string]
                     text
-                    type_MediumText
-                    medium_text
+                    mediumtext
                     longtext
-                    long_text
-                    type_largetext
-                    type_text_large
                     bool
-                    [boolean]
-                    type_bool
-                    short_datetime
                     tinyint
-                    enum_byte
                     smallint
-                    small_int
-                    type_smallint
                     int
-                    [integer]
-                    type_int
-                    counter
                     int_unsigned
                     bigint
-                    type_long
-                    type_fileSize
                     bigint_unsigned
-                    type_single
+                    float
                     [double]
                     [decimal]
                     datetime
-                    type_datetime
-                    datetime_minutes
-                    DateTimeSmall
-                    DateTimeDate
+                    [date]
                     timestamp
-                    type_timestamp
-                    type_blob
                     longblob
-                    longbinary
                 End Enum
 
                 ''' <summary>
@@ -144,32 +112,30 @@ Namespace HelpersObnorelPublic
 
                     Private Shared Function SqlType(type As FieldType, key As Boolean) As String
                         Select Case type
-                            Case FieldType.guid, FieldType.type_guid : Return "VARCHAR(64)"
-                            Case FieldType.short_guid, FieldType.varchar32 : Return "VARCHAR(32)"
-                            Case FieldType.varchar64, FieldType.short_string, FieldType.char : Return "VARCHAR(64)"
-                            Case FieldType.varchar128, FieldType.medium_string : Return "VARCHAR(128)"
-                            Case FieldType.varchar255, FieldType.varchar, FieldType.varchar_byte, FieldType.text255, FieldType.long_string, FieldType.string : Return "VARCHAR(255)"
+                            Case FieldType.guid, FieldType.varchar64 : Return "VARCHAR(64)"
+                            Case FieldType.varchar32 : Return "VARCHAR(32)"
+                            Case FieldType.varchar128 : Return "VARCHAR(128)"
+                            Case FieldType.varchar255 : Return "VARCHAR(255)"
                             ' A TEXT column can't be a key in MariaDB (LICID of ninja_poll_requests is one).
                             Case FieldType.text : Return If(key, "VARCHAR(255)", "TEXT")
-                            Case FieldType.type_MediumText, FieldType.medium_text : Return "MEDIUMTEXT"
-                            Case FieldType.longtext, FieldType.long_text, FieldType.type_largetext, FieldType.type_text_large : Return "LONGTEXT"
-                            ' Every short_datetime column of the callers holds a 1/0 flag (Initiated, IsActive...).
-                            Case FieldType.bool, FieldType.boolean, FieldType.type_bool, FieldType.short_datetime : Return "TINYINT(1)"
+                            Case FieldType.mediumtext : Return "MEDIUMTEXT"
+                            Case FieldType.longtext : Return "LONGTEXT"
+                            Case FieldType.bool : Return "TINYINT(1)"
                             Case FieldType.tinyint : Return "TINYINT"
-                            ' enum_byte columns hold Windows LCIDs too (LCID of ninja_poll_requests: 1031...), as the lcid columns do.
-                            Case FieldType.enum_byte, FieldType.smallint, FieldType.small_int, FieldType.type_smallint : Return "SMALLINT"
-                            Case FieldType.int, FieldType.integer, FieldType.type_int, FieldType.counter : Return "INT"
+                            ' smallint columns hold Windows LCIDs too (LCID of ninja_poll_requests: 1031...).
+                            Case FieldType.smallint : Return "SMALLINT"
+                            Case FieldType.int : Return "INT"
                             Case FieldType.int_unsigned : Return "INT UNSIGNED"
-                            Case FieldType.bigint, FieldType.type_long, FieldType.type_fileSize : Return "BIGINT"
+                            Case FieldType.bigint : Return "BIGINT"
                             Case FieldType.bigint_unsigned : Return "BIGINT UNSIGNED"
-                            Case FieldType.type_single : Return "FLOAT"
+                            Case FieldType.float : Return "FLOAT"
                             Case FieldType.double : Return "DOUBLE"
                             Case FieldType.decimal : Return "DECIMAL(18,4)"
-                            Case FieldType.datetime, FieldType.type_datetime, FieldType.datetime_minutes, FieldType.DateTimeSmall : Return "DATETIME"
-                            Case FieldType.DateTimeDate : Return "DATE"
-                            Case FieldType.timestamp, FieldType.type_timestamp : Return "TIMESTAMP"
+                            Case FieldType.datetime : Return "DATETIME"
+                            Case FieldType.date : Return "DATE"
+                            Case FieldType.timestamp : Return "TIMESTAMP"
                         End Select
-                        Return "LONGBLOB" ' type_blob, longblob, longbinary
+                        Return "LONGBLOB"
                     End Function
                 End Class
 
@@ -190,33 +156,16 @@ Namespace HelpersObnorelPublic
         Public Class OleDB
             Public Class CheckDB
 
-                ''' <summary>The callers use several spellings for one type; each spelling is a member.</summary>
                 Public Enum FieldType
                     guid
-                    [string]
                     text
-                    ftGUID
-                    ftGUIDnull
-                    ftVarchar
-                    ftText
-                    ftChar8
-                    Text255
-                    MemoText
                     memo
                     [boolean]
+                    [byte]
                     int
-                    ftBoolean
-                    ftInteger
-                    ftBigInt
-                    IntegerLong
-                    integerByte
-                    bit
-                    ftDouble
-                    timestamp
-                    ftDate
-                    shortDate
-                    longbinary
-                    ftImage
+                    [double]
+                    [date]
+                    binary
                 End Enum
 
                 ''' <summary>defaultValue: the column default as text ("" = none).</summary>
@@ -228,9 +177,9 @@ Namespace HelpersObnorelPublic
 
                     Private Shared Function SqlType(type As FieldType) As String
                         Select Case type
-                            Case FieldType.boolean, FieldType.int, FieldType.ftBoolean, FieldType.ftInteger, FieldType.ftBigInt, FieldType.IntegerLong, FieldType.integerByte, FieldType.bit : Return "INTEGER"
-                            Case FieldType.ftDouble : Return "REAL"
-                            Case FieldType.longbinary, FieldType.ftImage : Return "BLOB"
+                            Case FieldType.boolean, FieldType.byte, FieldType.int : Return "INTEGER"
+                            Case FieldType.double : Return "REAL"
+                            Case FieldType.binary : Return "BLOB"
                         End Select
                         Return "TEXT" ' the text types and the dates
                     End Function
@@ -241,16 +190,11 @@ Namespace HelpersObnorelPublic
         Public Class SQLite
             Public Class CheckDB
 
-                ''' <summary>The callers use several spellings for one type; each spelling is a member.</summary>
                 Public Enum FieldType
                     [String]
-                    MemoText
-                    text
                     [Integer]
-                    logical
                     [Date]
                     Blob
-                    binary
                 End Enum
 
                 ''' <summary>defaultValue: the column default as text ("" = none). bReserved: always False in the callers, kept for the call shape.</summary>
@@ -262,8 +206,8 @@ Namespace HelpersObnorelPublic
 
                     Private Shared Function SqlType(type As FieldType) As String
                         Select Case type
-                            Case FieldType.Integer, FieldType.logical : Return "INTEGER"
-                            Case FieldType.Blob, FieldType.binary : Return "BLOB"
+                            Case FieldType.Integer : Return "INTEGER"
+                            Case FieldType.Blob : Return "BLOB"
                         End Select
                         Return "TEXT" ' the text types and the dates
                     End Function

@@ -37,7 +37,7 @@ Namespace HelpersAutoprov
                     tableFields.Add(New TableField("GroupGUID", FieldType.guid, "SchemeGUID"))
                     tableFields.Add(New TableField("AccountGUID", FieldType.guid, "GroupGUID"))
                     tableFields.Add(New TableField("PollMessageID", FieldType.guid, "AccountGUID"))
-                    tableFields.Add(New TableField("MessageLevel", FieldType.integer, "PollMessageID"))
+                    tableFields.Add(New TableField("MessageLevel", FieldType.int, "PollMessageID"))
                     tableFields.Add(New TableField("MessageDateLimit", FieldType.datetime, "MessageLevel"))
                     tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "MessageDateLimit"))
                     ' Unlike poll_reload, Deleted here carries explicit extra arguments (False,
@@ -71,7 +71,7 @@ Namespace HelpersAutoprov
                     Dim tableFields As New ArrayList()
                     tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True))
                     tableFields.Add(New TableField("SchemeGUID", FieldType.guid, "GUID"))
-                    tableFields.Add(New TableField("LICID", FieldType.varchar, "SchemeGUID"))
+                    tableFields.Add(New TableField("LICID", FieldType.varchar255, "SchemeGUID"))
                     ' IsLite is declared without the extra arguments that poll_counter gives it,
                     ' so the two tables' IsLite columns differ in declaration.
                     tableFields.Add(New TableField("IsLite", FieldType.bool, "LICID"))
@@ -89,12 +89,12 @@ Namespace HelpersAutoprov
                     ' file where the flag spans several columns.
                     tableFields.Add(New TableField("GUID", FieldType.guid, "", False))
                     tableFields.Add(New TableField("SchemeGUID", FieldType.guid, "GUID", False, "", True))
-                    tableFields.Add(New TableField("LICID", FieldType.varchar, "SchemeGUID", False, "", True))
+                    tableFields.Add(New TableField("LICID", FieldType.varchar255, "SchemeGUID", False, "", True))
                     tableFields.Add(New TableField("IsLite", FieldType.bool, "LICID", False, "", True))
                     ' The year and month sit in separate columns of different types, smallint and
-                    ' integer, rather than being derived from CreatedDate.
+                    ' int, rather than being derived from CreatedDate.
                     tableFields.Add(New TableField("CreatedDateYear", FieldType.smallint, "IsLite", False, "", True))
-                    tableFields.Add(New TableField("CreatedDateMonth", FieldType.integer, "CreatedDateYear", False, "", True))
+                    tableFields.Add(New TableField("CreatedDateMonth", FieldType.int, "CreatedDateYear", False, "", True))
                     tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "CreatedDateMonth"))
                     tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate"))
 
@@ -117,19 +117,19 @@ Namespace HelpersAutoprov
                 Private Shared Sub schemes()
                     Dim tableFields As New ArrayList()
                     tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True))
-                    tableFields.Add(New TableField("Description", FieldType.varchar, "GUID"))
+                    tableFields.Add(New TableField("Description", FieldType.varchar255, "GUID"))
                     tableFields.Add(New TableField("active", FieldType.bool, "Description"))
                     tableFields.Add(New TableField("isBrand", FieldType.bool, "active"))
-                    tableFields.Add(New TableField("fetchUrlSequence", FieldType.integer, "isBrand"))
-                    tableFields.Add(New TableField("phoneId", FieldType.varchar, "fetchUrlSequence"))
+                    tableFields.Add(New TableField("fetchUrlSequence", FieldType.int, "isBrand"))
+                    tableFields.Add(New TableField("phoneId", FieldType.varchar255, "fetchUrlSequence"))
                     tableFields.Add(New TableField("disablePoll", FieldType.bool, "phoneId"))
                     tableFields.Add(New TableField("priorPoll", FieldType.bool, "disablePoll"))
                     tableFields.Add(New TableField("pollTimer", FieldType.smallint, "priorPoll"))
-                    tableFields.Add(New TableField("pollIndex", FieldType.integer, "pollTimer"))
+                    tableFields.Add(New TableField("pollIndex", FieldType.int, "pollTimer"))
                     tableFields.Add(New TableField("brandId", FieldType.bigint, "pollIndex"))
-                    tableFields.Add(New TableField("setupTemplate", FieldType.char, "brandId"))
+                    tableFields.Add(New TableField("setupTemplate", FieldType.varchar64, "brandId"))
                     tableFields.Add(New TableField("ACSActive", FieldType.bool, "setupTemplate"))
-                    tableFields.Add(New TableField("ACSServer", FieldType.varchar_byte, "ACSActive"))
+                    tableFields.Add(New TableField("ACSServer", FieldType.varchar255, "ACSActive"))
                     tableFields.Add(New TableField("maxLicences", FieldType.bigint, "ACSServer"))
                     tableFields.Add(New TableField("validUntil", FieldType.datetime, "maxLicences"))
                     ' The default is passed as the string "7", while other tables pass numeric 0
@@ -151,10 +151,10 @@ Namespace HelpersAutoprov
                     Dim tableFields As New ArrayList()
                     tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True))
                     tableFields.Add(New TableField("agentGUID", FieldType.guid))
-                    tableFields.Add(New TableField("callerFunction", FieldType.varchar))
-                    ' dbTable is declared with the guid type, not varchar.
+                    tableFields.Add(New TableField("callerFunction", FieldType.varchar255))
+                    ' dbTable is declared with the guid type, not varchar255.
                     tableFields.Add(New TableField("dbTable", FieldType.guid))
-                    tableFields.Add(New TableField("sqlQuery", FieldType.varchar_byte))
+                    tableFields.Add(New TableField("sqlQuery", FieldType.varchar255))
                     tableFields.Add(New TableField("CreatedDate", FieldType.datetime))
                     ' The empty third argument keeps the positional call shape so that the True
                     ' flag reaches the fourth parameter.
@@ -196,7 +196,7 @@ Namespace HelpersAutoprov
                     tableFields.Add(New TableField("SchemeGUID", FieldType.guid, "InvoiceNumber"))
                     tableFields.Add(New TableField("BrandID", FieldType.guid, "SchemeGUID"))
                     tableFields.Add(New TableField("RequestedOn", FieldType.datetime, "BrandID"))
-                    tableFields.Add(New TableField("LicenseKey", FieldType.char, "RequestedOn"))
+                    tableFields.Add(New TableField("LicenseKey", FieldType.varchar64, "RequestedOn"))
                     tableFields.Add(New TableField("LicenseCounter", FieldType.bigint, "LicenseKey"))
                     tableFields.Add(New TableField("Factor", FieldType.decimal, "LicenseCounter"))
                     tableFields.Add(New TableField("IsActive", FieldType.bool, "Factor"))
@@ -206,9 +206,9 @@ Namespace HelpersAutoprov
                     tableFields.Add(New TableField("Billing", FieldType.bool, "IsTestKey", False, "1"))
                     tableFields.Add(New TableField("LicenseDate", FieldType.datetime, "Billing"))
                     tableFields.Add(New TableField("ValidUntil", FieldType.datetime, "LicenseDate"))
-                    tableFields.Add(New TableField("Firstname", FieldType.varchar_byte, "ValidUntil"))
-                    tableFields.Add(New TableField("Lastname", FieldType.varchar_byte, "Firstname"))
-                    tableFields.Add(New TableField("Company", FieldType.varchar_byte, "Lastname"))
+                    tableFields.Add(New TableField("Firstname", FieldType.varchar255, "ValidUntil"))
+                    tableFields.Add(New TableField("Lastname", FieldType.varchar255, "Firstname"))
+                    tableFields.Add(New TableField("Company", FieldType.varchar255, "Lastname"))
                     tableFields.Add(New TableField("CustomerNumber2", FieldType.guid, "Company"))
                     tableFields.Add(New TableField("Deleted", FieldType.bool, "CustomerNumber2"))
                     tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "Deleted"))

@@ -25,18 +25,18 @@ Partial Public Class Queries
                 ' The third argument repeats the name of the field added just before it. When
                 ' inserting a column, keep this chain intact by also updating the third argument
                 ' of the field that follows.
-                tableFields.Add(New TableField("Initiated", FieldType.short_datetime, "GUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("LicenseKey", FieldType.short_string, "Initiated", False, "", False, False, ""))
-                tableFields.Add(New TableField("PhoneId", FieldType.medium_string, "LicenseKey", False, "", False, False, ""))
+                tableFields.Add(New TableField("Initiated", FieldType.bool, "GUID", False, "", False, False, ""))
+                tableFields.Add(New TableField("LicenseKey", FieldType.varchar64, "Initiated", False, "", False, False, ""))
+                tableFields.Add(New TableField("PhoneId", FieldType.varchar128, "LicenseKey", False, "", False, False, ""))
                 tableFields.Add(New TableField("MD5", FieldType.guid, "PhoneId", False, "", False, False, ""))
-                tableFields.Add(New TableField("PhoneStatus", FieldType.small_int, "MD5", False, "", False, False, ""))
-                tableFields.Add(New TableField("SoftwareVersion", FieldType.short_string, "PhoneStatus", False, "", False, False, ""))
-                tableFields.Add(New TableField("LocalIP", FieldType.short_string, "SoftwareVersion", False, "", False, False, ""))
-                tableFields.Add(New TableField("WinUser", FieldType.medium_string, "LocalIP", False, "", False, False, ""))
-                tableFields.Add(New TableField("LastVersionUpdate", FieldType.long_string, "WinUser", False, "", False, False, ""))
+                tableFields.Add(New TableField("PhoneStatus", FieldType.smallint, "MD5", False, "", False, False, ""))
+                tableFields.Add(New TableField("SoftwareVersion", FieldType.varchar64, "PhoneStatus", False, "", False, False, ""))
+                tableFields.Add(New TableField("LocalIP", FieldType.varchar64, "SoftwareVersion", False, "", False, False, ""))
+                tableFields.Add(New TableField("WinUser", FieldType.varchar128, "LocalIP", False, "", False, False, ""))
+                tableFields.Add(New TableField("LastVersionUpdate", FieldType.datetime, "WinUser", False, "", False, False, ""))
                 ' CreatedDate and RoboTimeStamp leave the third argument empty, which breaks the
                 ' chain used by the fields above.
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 ' Here RoboTimeStamp passes False as the fourth argument, while several other
                 ' tables pass True. Changing the flag changes the field definition handed to
                 ' CheckDBTable.
@@ -54,8 +54,8 @@ Partial Public Class Queries
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
                 tableFields.Add(New TableField("LicenseCodeGUID", FieldType.guid, "GUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("Params", FieldType.long_text, "LicenseCodeGUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "Params", False, "", False, False, ""))
+                tableFields.Add(New TableField("Params", FieldType.longtext, "LicenseCodeGUID", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "Params", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_params), tableFields)
             End Sub
@@ -63,14 +63,14 @@ Partial Public Class Queries
             Private Shared Sub ninja_keys_license_codes_logs()
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
-                tableFields.Add(New TableField("LicenseKey", FieldType.short_string, "GUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("PhoneId", FieldType.medium_string, "LicenseKey", False, "", False, False, ""))
-                tableFields.Add(New TableField("SoftwareVersion", FieldType.short_string, "PhoneId", False, "", False, False, ""))
-                tableFields.Add(New TableField("PhoneStatus", FieldType.small_int, "SoftwareVersion", False, "", False, False, ""))
+                tableFields.Add(New TableField("LicenseKey", FieldType.varchar64, "GUID", False, "", False, False, ""))
+                tableFields.Add(New TableField("PhoneId", FieldType.varchar128, "LicenseKey", False, "", False, False, ""))
+                tableFields.Add(New TableField("SoftwareVersion", FieldType.varchar64, "PhoneId", False, "", False, False, ""))
+                tableFields.Add(New TableField("PhoneStatus", FieldType.smallint, "SoftwareVersion", False, "", False, False, ""))
                 tableFields.Add(New TableField("Reason", FieldType.int, "PhoneStatus", False, "", False, False, ""))
-                tableFields.Add(New TableField("ReasonString", FieldType.long_text, "Reason", False, "", False, False, ""))
-                tableFields.Add(New TableField("CommentString", FieldType.long_text, "ReasonString", False, "", False, False, ""))
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("ReasonString", FieldType.longtext, "Reason", False, "", False, False, ""))
+                tableFields.Add(New TableField("CommentString", FieldType.longtext, "ReasonString", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_logs), tableFields)
             End Sub
@@ -83,21 +83,21 @@ Partial Public Class Queries
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
                 tableFields.Add(New TableField("SchemeGUID", FieldType.guid, "GUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("LicenseKey", FieldType.short_string, "SchemeGUID", False, "", False, False, ""))
-                ' LICID is a medium_string here but a short_guid in xwcg_modules. Values written
+                tableFields.Add(New TableField("LicenseKey", FieldType.varchar64, "SchemeGUID", False, "", False, False, ""))
+                ' LICID is a varchar128 here but a varchar32 in xwcg_modules. Values written
                 ' to one table may not fit the other's column.
-                tableFields.Add(New TableField("LICID", FieldType.medium_string, "LicenseKey", False, "", False, False, ""))
-                tableFields.Add(New TableField("PreviousLICID", FieldType.medium_string, "LICID", False, "", False, False, ""))
-                tableFields.Add(New TableField("ValidationDone", FieldType.short_datetime, "PreviousLICID", False, "", False, False, ""))
-                tableFields.Add(New TableField("PhoneStatus", FieldType.small_int, "ValidationDone", False, "", False, False, ""))
-                tableFields.Add(New TableField("ValidateStatus", FieldType.small_int, "PhoneStatus", False, "", False, False, ""))
-                tableFields.Add(New TableField("UnregReason", FieldType.medium_text, "ValidateStatus", False, "", False, False, ""))
-                tableFields.Add(New TableField("StrDecrypted", FieldType.short_datetime, "UnregReason", False, "", False, False, ""))
-                tableFields.Add(New TableField("VersionID", FieldType.medium_string, "StrDecrypted", False, "", False, False, ""))
-                tableFields.Add(New TableField("LocalIP", FieldType.medium_string, "VersionID", False, "", False, False, ""))
-                tableFields.Add(New TableField("WinUser", FieldType.medium_string, "LocalIP", False, "", False, False, ""))
-                tableFields.Add(New TableField("User", FieldType.medium_string, "WinUser", False, "", False, False, ""))
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("LICID", FieldType.varchar128, "LicenseKey", False, "", False, False, ""))
+                tableFields.Add(New TableField("PreviousLICID", FieldType.varchar128, "LICID", False, "", False, False, ""))
+                tableFields.Add(New TableField("ValidationDone", FieldType.bool, "PreviousLICID", False, "", False, False, ""))
+                tableFields.Add(New TableField("PhoneStatus", FieldType.smallint, "ValidationDone", False, "", False, False, ""))
+                tableFields.Add(New TableField("ValidateStatus", FieldType.smallint, "PhoneStatus", False, "", False, False, ""))
+                tableFields.Add(New TableField("UnregReason", FieldType.mediumtext, "ValidateStatus", False, "", False, False, ""))
+                tableFields.Add(New TableField("StrDecrypted", FieldType.bool, "UnregReason", False, "", False, False, ""))
+                tableFields.Add(New TableField("VersionID", FieldType.varchar128, "StrDecrypted", False, "", False, False, ""))
+                tableFields.Add(New TableField("LocalIP", FieldType.varchar128, "VersionID", False, "", False, False, ""))
+                tableFields.Add(New TableField("WinUser", FieldType.varchar128, "LocalIP", False, "", False, False, ""))
+                tableFields.Add(New TableField("User", FieldType.varchar128, "WinUser", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.license_check_yoda), tableFields)
             End Sub
@@ -110,8 +110,8 @@ Partial Public Class Queries
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
                 tableFields.Add(New TableField("SchemeGUID", FieldType.guid, "GUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("MachineID", FieldType.medium_string, "SchemeGUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("LicensingWindowShown", FieldType.short_datetime, "MachineID", False, "", False, False, ""))
+                tableFields.Add(New TableField("MachineID", FieldType.varchar128, "SchemeGUID", False, "", False, False, ""))
+                tableFields.Add(New TableField("LicensingWindowShown", FieldType.bool, "MachineID", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.license_check_show_licensing_window), tableFields)
             End Sub
@@ -124,9 +124,9 @@ Partial Public Class Queries
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
                 tableFields.Add(New TableField("PhoneIdGUID", FieldType.guid, "GUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("LicenseKey", FieldType.short_string, "PhoneIdGUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("PhoneId", FieldType.medium_string, "LicenseKey", False, "", False, False, ""))
-                tableFields.Add(New TableField("DeletedDate", FieldType.long_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("LicenseKey", FieldType.varchar64, "PhoneIdGUID", False, "", False, False, ""))
+                tableFields.Add(New TableField("PhoneId", FieldType.varchar128, "LicenseKey", False, "", False, False, ""))
+                tableFields.Add(New TableField("DeletedDate", FieldType.datetime, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.sync_phoneids_deletes), tableFields)
             End Sub
@@ -152,29 +152,28 @@ Partial Public Class Queries
             Private Shared Sub logs_poll_force_demo()
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
-                ' Counter is the only field in this class that uses FieldType.counter.
-                tableFields.Add(New TableField("Counter", FieldType.counter, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("LicenseKey", FieldType.short_string, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("PhoneId", FieldType.medium_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("Counter", FieldType.int, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("LicenseKey", FieldType.varchar64, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("PhoneId", FieldType.varchar128, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("SchemeGUID", FieldType.guid, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("ParentTagStr", FieldType.guid, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("Reason", FieldType.medium_text, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("ServerSyncSuccessfull", FieldType.short_datetime, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("RequestURI", FieldType.long_text, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("Reason", FieldType.mediumtext, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("ServerSyncSuccessfull", FieldType.bool, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("RequestURI", FieldType.longtext, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.logs_poll_force_demo), tableFields)
             End Sub
 
             ''' <summary>
-            ''' IPAddresses and SchemeGUIDs are single long_text columns. Each row therefore holds
+            ''' IPAddresses and SchemeGUIDs are single longtext columns. Each row therefore holds
             ''' its whole address list and scheme list as text rather than as one row per entry.
             ''' </summary>
             Private Shared Sub ninja_keys_license_api_ip_restrictions()
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
-                tableFields.Add(New TableField("Description", FieldType.medium_string, "GUID", False, "", False, False, ""))
-                tableFields.Add(New TableField("IPAddresses", FieldType.long_text, "Description", False, "", False, False, ""))
-                tableFields.Add(New TableField("SchemeGUIDs", FieldType.long_text, "IPAddresses", False, "", False, False, ""))
+                tableFields.Add(New TableField("Description", FieldType.varchar128, "GUID", False, "", False, False, ""))
+                tableFields.Add(New TableField("IPAddresses", FieldType.longtext, "Description", False, "", False, False, ""))
+                tableFields.Add(New TableField("SchemeGUIDs", FieldType.longtext, "IPAddresses", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_api_ip_restrictions), tableFields)
             End Sub
@@ -186,8 +185,8 @@ Partial Public Class Queries
             Private Shared Sub xwcg_params()
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
-                tableFields.Add(New TableField("Sequence", FieldType.long_text, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("Sequence", FieldType.longtext, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 ' This uses the ninja_xwcg_params entry, not an entry named after this method.
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_xwcg_params), tableFields)
@@ -201,26 +200,26 @@ Partial Public Class Queries
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
                 tableFields.Add(New TableField("paramsGUID", FieldType.guid, "", False, "", False, False, ""))
-                ' LICID uses short_guid here, unlike the medium_string LICID in
+                ' LICID is a varchar32 here, unlike the varchar128 LICID in
                 ' license_check_yoda.
-                tableFields.Add(New TableField("LICID", FieldType.short_guid, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("LICID", FieldType.varchar32, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("moduleId", FieldType.int, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("moduleName", FieldType.medium_string, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("moduleName", FieldType.varchar128, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_xwcg_modules), tableFields)
             End Sub
 
 
             ''' <summary>
-            ''' Company is long_text, so names are not limited to the string sizes used elsewhere.
+            ''' Company is longtext, so names are not limited to the string sizes used elsewhere.
             ''' </summary>
             Private Shared Sub ninja_keys_request_customers()
                 Dim tableFields As New ArrayList
                 tableFields.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
-                tableFields.Add(New TableField("IsActive", FieldType.short_datetime, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("Company", FieldType.long_text, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("IsActive", FieldType.bool, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("Company", FieldType.longtext, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_customers), tableFields)
             End Sub
@@ -239,10 +238,10 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("InvoiceNumber", FieldType.guid, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("CustomerNumber", FieldType.guid, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("Quantity", FieldType.int, "", False, "", False, False, ""))
-                ' LicenseKey is a guid in the request tables but a short_string in the
+                ' LicenseKey is a guid in the request tables but a varchar64 in the
                 ' license-code and log tables. The same key value must fit both column types.
                 tableFields.Add(New TableField("LicenseKey", FieldType.guid, "", False, "", False, False, ""))
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license), tableFields)
             End Sub
@@ -262,10 +261,8 @@ Partial Public Class Queries
                 tableFields.Add(New TableField("CustomerNumber", FieldType.guid, "InvoiceNumber", False, "", False, False, ""))
                 tableFields.Add(New TableField("Quantity", FieldType.int, "CustomerNumber", False, "", False, False, ""))
                 tableFields.Add(New TableField("LicenseKey", FieldType.guid, "Quantity", False, "", False, False, ""))
-                ' DateOfTermination is a long_string like CreatedDate, not one of the datetime
-                ' field types.
-                tableFields.Add(New TableField("DateOfTermination", FieldType.long_string, "LicenseKey", False, "", False, False, ""))
-                tableFields.Add(New TableField("CreatedDate", FieldType.long_string, "DateOfTermination", False, "", False, False, ""))
+                tableFields.Add(New TableField("DateOfTermination", FieldType.datetime, "LicenseKey", False, "", False, False, ""))
+                tableFields.Add(New TableField("CreatedDate", FieldType.datetime, "DateOfTermination", False, "", False, False, ""))
                 tableFields.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "CreatedDate", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_history), tableFields)
             End Sub

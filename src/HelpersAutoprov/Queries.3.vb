@@ -25,7 +25,7 @@ Partial Public Class Queries
                 f.Add(New TableField("SchemeGUID", FieldType.guid, "CustomerGUID", False, "", False, False, ""))
                 f.Add(New TableField("LicenseKey", FieldType.guid, "SchemeGUID", False, "", False, False, ""))
                 f.Add(New TableField("DateOfTermination", FieldType.datetime, "LicenseKey", False, "", False, False, ""))
-                f.Add(New TableField("IsTerminated", FieldType.boolean, "DateOfTermination", False, "", False, False, ""))
+                f.Add(New TableField("IsTerminated", FieldType.bool, "DateOfTermination", False, "", False, False, ""))
                 f.Add(New TableField("TerminatedAt", FieldType.datetime, "IsTerminated", False, "", False, False, ""))
                 f.Add(New TableField("CreatedDate", FieldType.datetime, "TerminatedAt", False, "", False, False, ""))
                 ' In every MySQL list, RoboTimeStamp is the only field with the fourth argument
@@ -47,13 +47,13 @@ Partial Public Class Queries
                 f.Add(New TableField("CustomerNumber", FieldType.guid, "InvoiceNumber", False, "", False, False, ""))
                 f.Add(New TableField("LicenseKey", FieldType.guid, "CustomerNumber", False, "", False, False, ""))
                 ' Billing is the only field in the MySQL lists whose fifth argument is not empty.
-                f.Add(New TableField("Billing", FieldType.boolean, "LicenseKey", False, "1", False, False, ""))
+                f.Add(New TableField("Billing", FieldType.bool, "LicenseKey", False, "1", False, False, ""))
                 f.Add(New TableField("UnitPrice", FieldType.double, "Billing", False, "", False, False, ""))
                 f.Add(New TableField("Quantity", FieldType.int, "UnitPrice", False, "", False, False, ""))
-                ' CalculationDays uses FieldType.DateTimeSmall, while CalculationMonth, the next
-                ' field, uses FieldType.DateTimeDate.
-                f.Add(New TableField("CalculationDays", FieldType.DateTimeSmall, "Quantity", False, "", False, False, ""))
-                f.Add(New TableField("CalculationMonth", FieldType.DateTimeDate, "CalculationDays", False, "", False, False, ""))
+                ' CalculationDays uses FieldType.datetime, while CalculationMonth, the next
+                ' field, uses FieldType.date.
+                f.Add(New TableField("CalculationDays", FieldType.datetime, "Quantity", False, "", False, False, ""))
+                f.Add(New TableField("CalculationMonth", FieldType.date, "CalculationDays", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_calculation), f)
             End Sub
@@ -71,7 +71,7 @@ Partial Public Class Queries
                 f.Add(New TableField("CustomerNumber", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("LicenseKey", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("Quantity", FieldType.int, "", False, "", False, False, ""))
-                f.Add(New TableField("CalculationMonth", FieldType.DateTimeDate, "", False, "", False, False, ""))
+                f.Add(New TableField("CalculationMonth", FieldType.date, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_calculation_updates), f)
             End Sub
@@ -86,7 +86,7 @@ Partial Public Class Queries
                 f.Add(New TableField("InvoiceNumber", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("CustomerNumber", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("LicenseKey", FieldType.guid, "", False, "", False, False, ""))
-                f.Add(New TableField("CalculationMonth", FieldType.DateTimeDate, "", False, "", False, False, ""))
+                f.Add(New TableField("CalculationMonth", FieldType.date, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_calculation_cancellations), f)
             End Sub
@@ -100,8 +100,8 @@ Partial Public Class Queries
                 f.Add(New TableField("GUID", FieldType.guid, "", False, "", True, False, ""))
                 f.Add(New TableField("CustomerGUID", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("SchemeGUID", FieldType.guid, "", False, "", False, False, ""))
-                f.Add(New TableField("CalculationMonth", FieldType.DateTimeDate, "", False, "", False, False, ""))
-                f.Add(New TableField("PDF", FieldType.longbinary, "", False, "", False, False, ""))
+                f.Add(New TableField("CalculationMonth", FieldType.date, "", False, "", False, False, ""))
+                f.Add(New TableField("PDF", FieldType.longblob, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_request_license_calculation_hardcopy), f)
             End Sub
@@ -114,7 +114,7 @@ Partial Public Class Queries
                 f.Add(New TableField("CustomerGUID", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("SchemeGUID", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("SchemeDesc", FieldType.text, "", False, "", False, False, ""))
-                f.Add(New TableField("CalculationStart", FieldType.DateTimeDate, "", False, "", False, False, ""))
+                f.Add(New TableField("CalculationStart", FieldType.date, "", False, "", False, False, ""))
                 f.Add(New TableField("UnitPrice", FieldType.double, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_pricing), f)
@@ -134,7 +134,7 @@ Partial Public Class Queries
                 f.Add(New TableField("MD5", FieldType.guid, "", False, "", False, False, ""))
                 f.Add(New TableField("BrandID", FieldType.int, "", False, "", False, False, ""))
                 f.Add(New TableField("ErrorType", FieldType.int, "", False, "", False, False, ""))
-                f.Add(New TableField("ErrorString", FieldType.string, "", False, "", False, False, ""))
+                f.Add(New TableField("ErrorString", FieldType.varchar255, "", False, "", False, False, ""))
                 f.Add(New TableField("CreatedDate", FieldType.datetime, "", False, "", False, False, ""))
                 f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", True, "", False, False, ""))
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_error_logs), f)
@@ -185,12 +185,12 @@ Partial Public Class Queries
                 Dim f As New ArrayList
                 f.Add(New TableField("GUID", FieldType.guid, "", True))
                 f.Add(New TableField("Active", FieldType.boolean, "0", False))
-                f.Add(New TableField("AprTemplatePath", FieldType.string, "", False))
-                f.Add(New TableField("DownloadContentType", FieldType.string, "", False))
-                f.Add(New TableField("DownloadFileName", FieldType.string, "", False))
-                f.Add(New TableField("UseCryptedParams", FieldType.string, "", False))
+                f.Add(New TableField("AprTemplatePath", FieldType.text, "", False))
+                f.Add(New TableField("DownloadContentType", FieldType.text, "", False))
+                f.Add(New TableField("DownloadFileName", FieldType.text, "", False))
+                f.Add(New TableField("UseCryptedParams", FieldType.text, "", False))
                 f.Add(New TableField("Deleted", FieldType.boolean, "0", False))
-                f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
+                f.Add(New TableField("RoboTimeStamp", FieldType.date, "", False))
 
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), f)
             End Sub
@@ -201,36 +201,36 @@ Partial Public Class Queries
                 ' takes the True fourth argument that GUID takes in the other OLE DB tables.
                 f.Add(New TableField("SettingType", FieldType.int, "0", True))
                 f.Add(New TableField("SettingName", FieldType.guid, "", False))
-                f.Add(New TableField("SettingValue", FieldType.string, "", False))
-                f.Add(New TableField("SettingData", FieldType.longbinary, "", False))
-                f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
+                f.Add(New TableField("SettingValue", FieldType.text, "", False))
+                f.Add(New TableField("SettingData", FieldType.binary, "", False))
+                f.Add(New TableField("RoboTimeStamp", FieldType.date, "", False))
 
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), f)
             End Sub
 
             ''' <summary>
-            ''' LoginName and LoginPsw use FieldType.guid, while Firstname and Lastname use
-            ''' FieldType.text and Email uses FieldType.string.
+            ''' LoginName and LoginPsw use FieldType.guid, while Firstname, Lastname and Email use
+            ''' FieldType.text.
             ''' </summary>
             Private Shared Sub Agents()
                 Dim f As New ArrayList
                 f.Add(New TableField("GUID", FieldType.guid, "", True))
                 f.Add(New TableField("Active", FieldType.boolean, "0", False))
                 f.Add(New TableField("IsSuperAdmin", FieldType.boolean, "0", False))
-                f.Add(New TableField("Rights", FieldType.string, "", False))
-                f.Add(New TableField("Schemes", FieldType.string, "", False))
+                f.Add(New TableField("Rights", FieldType.text, "", False))
+                f.Add(New TableField("Schemes", FieldType.text, "", False))
                 f.Add(New TableField("LoginName", FieldType.guid, "", False))
                 f.Add(New TableField("LoginPsw", FieldType.guid, "", False))
                 f.Add(New TableField("Salutation", FieldType.boolean, "0", False))
                 f.Add(New TableField("Firstname", FieldType.text, "", False))
                 f.Add(New TableField("Lastname", FieldType.text, "", False))
-                f.Add(New TableField("Email", FieldType.string, "", False))
+                f.Add(New TableField("Email", FieldType.text, "", False))
                 ' CreatedDate gets a value that HelpersObnorelPublic.Common.OleDbDate builds from Date.MinValue, where
                 ' RoboTimeStamp gets an empty string. Autobackup gives its CreatedDate the same
                 ' value.
-                f.Add(New TableField("CreatedDate", FieldType.timestamp, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False))
+                f.Add(New TableField("CreatedDate", FieldType.date, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False))
                 f.Add(New TableField("Deleted", FieldType.boolean, "0", False))
-                f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
+                f.Add(New TableField("RoboTimeStamp", FieldType.date, "", False))
 
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), f)
             End Sub
@@ -250,10 +250,10 @@ Partial Public Class Queries
                 f.Add(New TableField("pollIndex", FieldType.int, "0", False))
                 f.Add(New TableField("intUsername", FieldType.text, "", False))
                 f.Add(New TableField("intPassword", FieldType.text, "", False))
-                f.Add(New TableField("pcInfo", FieldType.string, "", False))
-                f.Add(New TableField("CostUnit", FieldType.string, "", False))
+                f.Add(New TableField("pcInfo", FieldType.text, "", False))
+                f.Add(New TableField("CostUnit", FieldType.text, "", False))
                 f.Add(New TableField("Deleted", FieldType.boolean, "0", False))
-                f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
+                f.Add(New TableField("RoboTimeStamp", FieldType.date, "", False))
 
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), f)
             End Sub
@@ -271,7 +271,7 @@ Partial Public Class Queries
                 f.Add(New TableField("Username", FieldType.text, "", False))
                 f.Add(New TableField("AuthUsername", FieldType.text, "", False))
                 f.Add(New TableField("Password", FieldType.text, "", False))
-                f.Add(New TableField("RoboTimeStamp", FieldType.timestamp, "", False))
+                f.Add(New TableField("RoboTimeStamp", FieldType.date, "", False))
 
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), f)
             End Sub
@@ -285,7 +285,7 @@ Partial Public Class Queries
                 f.Add(New TableField("CntTables", FieldType.int, "", False))
                 f.Add(New TableField("CntRows", FieldType.int, "", False))
                 f.Add(New TableField("CntErrors", FieldType.int, "", False))
-                f.Add(New TableField("CreatedDate", FieldType.timestamp, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False))
+                f.Add(New TableField("CreatedDate", FieldType.date, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False))
 
                 SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), f)
             End Sub

@@ -280,7 +280,7 @@ Namespace HelpersAutoprov
                     fields.Add(New TableField("GUID", FieldType.varchar32, "", False, "", True, False, ""))
                     fields.Add(New TableField("Description", FieldType.varchar128, "GUID", False, "", False, False, ""))
                     fields.Add(New TableField("IPAddresses", FieldType.varchar255, "Description", False, "", False, False, ""))
-                    fields.Add(New TableField("ValidUntil", FieldType.datetime_minutes, "IPAddresses", False, "", False, False, ""))
+                    fields.Add(New TableField("ValidUntil", FieldType.datetime, "IPAddresses", False, "", False, False, ""))
                     fields.Add(New TableField("CreatedBy", FieldType.varchar32, "ValidUntil", False, "", False, False, ""))
                     fields.Add(New TableField("LastChangeBy", FieldType.varchar32, "CreatedBy", False, "", False, False, ""))
                     ' Unlike the other definitions, RoboTimeStamp names no preceding field here.
