@@ -12,7 +12,7 @@ End Namespace
 
 Namespace HelpersObnorelPublic
 
-    ''' <summary>Imported by Queries.5.vb; the files use none of its members.</summary>
+    ''' <summary>Imported by CheckDB.OleDB.SchemeTables.SQLite.vb; the files use none of its members.</summary>
     Public NotInheritable Class CommonConst
     End Class
 
