@@ -16,7 +16,6 @@ Namespace HelpersObnorelPublic
             MySql = 1
             SQLite = 2
             OleDB = 3
-            Access = OleDB
         End Enum
 
         Public Enum OrderBY

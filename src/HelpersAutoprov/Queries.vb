@@ -19,7 +19,7 @@ Partial Public Class Queries
             Select Case SQL2.GetDbType()
                 Case SQL2.dbTypes.MySql
                     ret = String.Format("{0}>'{1}'", fieldName, HelpersObnorelPublic.Common.MySqlDate(Now, True))
-                Case SQL2.dbTypes.Access
+                Case SQL2.dbTypes.OleDB
                     ret = String.Format("{0}>#{1}#", fieldName, HelpersObnorelPublic.Common.OleDbDate(Now, True))
                 Case SQL2.dbTypes.SQLite
                     ret = String.Format("{0}>{1}", fieldName, HelpersObnorelPublic.Common.SQLiteDate(Now))
@@ -201,7 +201,7 @@ Partial Public Class Queries
                 Dim paramSalt As String
 
                 cleanParams = Params.GetCleanParams(dr("params"), False)
-                paramSalt = Params.GetParamValue(cleanParams, String.Format("\WebApp\ParamSalt", 0), Params.paramsListDelimiter.ParamsSeparator)
+                paramSalt = Params.GetParamValue(cleanParams, "\WebApp\ParamSalt", Params.paramsListDelimiter.ParamsSeparator)
 
                 ' A string that is Nothing compares as "" in VB, so only a non-empty salt adds an
                 ' entry.

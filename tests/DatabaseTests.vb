@@ -8,7 +8,7 @@ Imports Q17 = AutoprovLibs.v2017.Queries
 ''' log and account lookups, the phone id / licence key lookup and the scheme files, in-process on the Primary's
 ''' database (the schema check also on a throwaway MariaDB database and on SQLite files).
 ''' </summary>
-Public Class DatabaseJobsTests
+Public Class DatabaseTests
 
     Private Shared Function NewId() As String
         Return HelpersObnorelPublic.Common.NewGUID(32)
