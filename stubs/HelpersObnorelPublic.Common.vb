@@ -1,4 +1,4 @@
-' Stand-in for the outside helper library HelpersObnorelPublic (Common, CommonConst, Enums):
+' Stand-in for the outside helper library HelpersObnorelPublic (Common, Enums):
 ' string, list, GUID, random and date-literal helpers, written from the callers in src/.
 Imports System.Globalization
 
@@ -11,10 +11,6 @@ Namespace HelpersObnorelPublic.Enums
 End Namespace
 
 Namespace HelpersObnorelPublic
-
-    ''' <summary>Imported by CheckDB.OleDB.SchemeTables.SQLite.vb; the files use none of its members.</summary>
-    Public NotInheritable Class CommonConst
-    End Class
 
     Public Class Common
 

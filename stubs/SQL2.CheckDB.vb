@@ -100,7 +100,7 @@ Namespace HelpersObnorelPublic
                     Inherits TableFieldBase
                     Public Sub New(name As String, type As FieldType, Optional afterField As String = "", Optional bOnUpdateTimestamp As Boolean = False,
                                    Optional oDefault As Object = "", Optional bPrimaryKey As Boolean = False, Optional bReserved As Boolean = False, Optional strReserved As String = "")
-                        MyBase.New(name, SqlType(type, bPrimaryKey), DefaultOf(SqlType(type, bPrimaryKey), Convert.ToString(oDefault)), bPrimaryKey, afterField, bOnUpdateTimestamp)
+                        MyBase.New(name, SqlTypeOf(type, bPrimaryKey), DefaultOf(SqlTypeOf(type, bPrimaryKey), Convert.ToString(oDefault)), bPrimaryKey, afterField, bOnUpdateTimestamp)
                     End Sub
 
                     ' A number column without a default starts at 0: the callers write rows without their Deleted/active
@@ -110,7 +110,7 @@ Namespace HelpersObnorelPublic
                         Return oDefault
                     End Function
 
-                    Private Shared Function SqlType(type As FieldType, key As Boolean) As String
+                    Private Shared Function SqlTypeOf(type As FieldType, key As Boolean) As String
                         Select Case type
                             Case FieldType.guid, FieldType.varchar64 : Return "VARCHAR(64)"
                             Case FieldType.varchar32 : Return "VARCHAR(32)"
@@ -172,10 +172,10 @@ Namespace HelpersObnorelPublic
                 Public Class TableField
                     Inherits TableFieldBase
                     Public Sub New(name As String, type As FieldType, defaultValue As String, bPrimaryKey As Boolean)
-                        MyBase.New(name, SqlType(type), defaultValue, bPrimaryKey)
+                        MyBase.New(name, SqlTypeOf(type), defaultValue, bPrimaryKey)
                     End Sub
 
-                    Private Shared Function SqlType(type As FieldType) As String
+                    Private Shared Function SqlTypeOf(type As FieldType) As String
                         Select Case type
                             Case FieldType.boolean, FieldType.byte, FieldType.int : Return "INTEGER"
                             Case FieldType.double : Return "REAL"
@@ -201,10 +201,10 @@ Namespace HelpersObnorelPublic
                 Public Class TableField
                     Inherits TableFieldBase
                     Public Sub New(name As String, type As FieldType, defaultValue As String, bPrimaryKey As Boolean, bReserved As Boolean)
-                        MyBase.New(name, SqlType(type), defaultValue, bPrimaryKey)
+                        MyBase.New(name, SqlTypeOf(type), defaultValue, bPrimaryKey)
                     End Sub
 
-                    Private Shared Function SqlType(type As FieldType) As String
+                    Private Shared Function SqlTypeOf(type As FieldType) As String
                         Select Case type
                             Case FieldType.Integer : Return "INTEGER"
                             Case FieldType.Blob : Return "BLOB"
